@@ -1,0 +1,15 @@
+using System.Collections.Generic;
+using System.Linq;
+
+namespace CalmeFen.POS.Core
+{
+    class CommonUtils
+    {
+        internal static int CountOfNullable<T>(IEnumerable<T> col)
+        {
+            if (col == null)
+                return 0;
+            return col.Count();
+        }
+    }
+}

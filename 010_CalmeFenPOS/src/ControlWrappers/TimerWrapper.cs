@@ -1,0 +1,34 @@
+using System;
+using System.Windows.Threading;
+using CalmeFen.POS.Business.Interfaces.IViews;
+
+namespace CalmeFen.POS.ControlWrappers
+{
+    /// <summary>
+    /// Adapts a DispatcherTimer, so ticks run on the UI thread.
+    /// </summary>
+    public class TimerWrapper : ITimer
+    {
+        private DispatcherTimer control;
+
+	    public TimerWrapper(DispatcherTimer control)
+	    {
+            this.control = control;    
+	    }
+
+        public void Start(int segundos, Action<object,EventArgs> accion)
+        {
+            // Each Start adds another handler; starting twice without a new timer makes the action
+            // fire twice per tick.
+            control.Tick += new EventHandler(accion);
+            // Interval is whole seconds; for example 5 gives a five-second tick.
+            control.Interval = new TimeSpan(0, 0, segundos);
+            control.Start();
+        }
+
+        public void Stop()
+        {
+            control.Stop();
+        }
+    }
+}
