@@ -270,6 +270,17 @@ namespace CalmeFen.Libs
             };
         }
 
+        /// <summary>
+        /// SQL Server keeps its own encryption; there is nothing to do on the database file.
+        /// </summary>
+        public void DecryptDB(string connectionString)
+        {
+        }
+
+        public void EncryptDB(string connectionString, string password)
+        {
+        }
+
         public DbParameter CreateParameterOutputLong(string name)
         {
             return new SqlParameter()

@@ -87,7 +87,13 @@ namespace CalmeFen.Interfaces {
         RI = 2,
         RS = 3,
         EX = 4,
-        RNI=5
+        RNI=5,
+        // Spellings the drivers and the POS use for the same conditions.
+        Consumidor = CF, ConsumidorFinal = CF, CONSUMIDOR_FINAL = CF, SIN_DEFINIR = CF,
+        Responsable_Inscripto = RI,
+        M = RS, ResponsableMonotributo = RS, Responsable_Monotributo = RS, MONOTRIBUTO = RS,
+        Exento = EX,
+        No_Responsable = RNI, NO_CATEGORIZADO = RNI
     }
 
     /// <summary>
@@ -310,7 +316,8 @@ namespace CalmeFen.Interfaces {
         /// <summary>
         /// No termina
         /// </summary>
-        NoTermina = 21
+        NoTermina = 21,
+        ADHOC = CondicionAdHoc
     }
 
     public enum EnumPaymentStatus {
@@ -379,7 +386,20 @@ namespace CalmeFen.Interfaces {
         NotaCreditoA_FCE = 203,
         FacturaB_FCE = 206,
         NotaDebitoB_FCE = 207,
-        NotaCreditoB_FCE = 208
+        NotaCreditoB_FCE = 208,
+        // Spellings the drivers and the POS use for the same documents.
+        Factura_A = FacturaA, Factura_B = FacturaB,
+        NC_A = NotaCreditoA, NCA = NotaCreditoA, NotaCredito_A = NotaCreditoA, NOTA_CREDITO_A = NotaCreditoA,
+        NC = NotaCreditoB, NCB = NotaCreditoB, NotaCredito_B = NotaCreditoB, NOTA_CREDITO_B = NotaCreditoB,
+        Tique_Factura_A = TiqueFacturaA, TICKET_FACTURA_A = TiqueFacturaA, TicketLetraA = TiqueFacturaA,
+        Tique_Factura_B = TiqueFacturaB, TICKET_FACTURA_B = TiqueFacturaB, TicketLetraB = TiqueFacturaB,
+        NotaCredito_Reembolso_A = TiqueNotaDeCreditoA, TICKET_NOTA_CREDITO_A = TiqueNotaDeCreditoA,
+        NotaCredito_Reembolso_B = TiqueNotaDeCreditoB, TICKET_NOTA_CREDITO_B = TiqueNotaDeCreditoB,
+        NE = Indefinido,
+        // Non-fiscal documents: the vale a favor, the X report and the change slip.
+        VALE = 990,
+        X = 991,
+        VUELTO = 992, Cambio = VUELTO, SIN_DEFINIR = VUELTO
     }
 
     public enum EnumTipoSalida {
@@ -412,7 +432,11 @@ namespace CalmeFen.Interfaces {
         SQLite=0,
 
         [EnumMember(Value = "SQLServer")]
-        SQLServer=1
+        SQLServer=1,
+
+        SqlServer = SQLServer, SQLSERVER = SQLServer, MsSql = SQLServer,
+
+        Oracle = 2
     }
 
     #endregion Enums

@@ -20,7 +20,7 @@ namespace CalmeFen.Interfaces
         {
         }
 
-        public InstanceKey(object[] key)
+        public InstanceKey(params object[] key)
         {
             foreach(var k in key)
             {
