@@ -79,7 +79,16 @@ namespace CalmeFen.Libs
 					var dt = new DataTable();
 					// The reader is not disposed here; it is left open until the connection's
 					// using block ends.
-					dt.Load(command.ExecuteReader());
+					var reader = command.ExecuteReader();
+					// Load would type a NUMERIC column by the values it holds and cut 12.5 to 12
+					// where most rows are whole numbers: money columns are typed by their declaration.
+					for (int i = 0; i < reader.FieldCount; i++)
+					{
+						var declared = reader.GetDataTypeName(i).ToUpperInvariant();
+						if ((declared.StartsWith("NUMERIC") || declared.StartsWith("DECIMAL") || declared.StartsWith("MONEY")) && !dt.Columns.Contains(reader.GetName(i)))
+							dt.Columns.Add(reader.GetName(i), typeof(decimal));
+					}
+					dt.Load(reader);
 					return dt;
 				}
 			}

@@ -6,7 +6,6 @@ namespace CalmeFen.POS.Model
 
     using Business.Models;
     using Interfaces;
-    using CalmeFen.Interfaces.SQL;
     using Newtonsoft.Json;
 
     public class DepositoORetiro : BaseModel

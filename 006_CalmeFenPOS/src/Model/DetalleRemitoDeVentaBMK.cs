@@ -3,7 +3,6 @@ namespace CalmeFen.POS.Model
     using System;
 
     using Interfaces;
-    using CalmeFen.Interfaces.SQL;
 
     /// <summary>
     /// Delivery-note line. There are no JSON attributes, so JSON names equal the property names.

@@ -6,8 +6,6 @@ namespace CalmeFen.POS.Model
 
     using Microsoft.Data.SqlClient;
     using CalmeFen.Interfaces;
-    using CalmeFen.Interfaces.SQL;
-    using CalmeFen.Interfaces.Interceptors;
     using Newtonsoft.Json;
 
     /// <summary>

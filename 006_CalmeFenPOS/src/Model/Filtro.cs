@@ -4,8 +4,6 @@ namespace CalmeFen.POS.Model
     using System.Security.Cryptography.X509Certificates;
 
     using CalmeFen.Interfaces;
-    using CalmeFen.Interfaces.SQL;
-    using CalmeFen.Interfaces.DTO;
     using Libs;
     using Microsoft.Data.SqlClient;
 

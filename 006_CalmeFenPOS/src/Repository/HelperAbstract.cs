@@ -3,7 +3,6 @@ using CalmeFen.Libs;
 using System.Data.Common;
 using CalmeFen.Interfaces;
 using CalmeFen.POS.Core;
-using CalmeFen.Libs.ErrorUtils;
 using CalmeFen.POS.Core.Model;
 
 namespace CalmeFen.POS.Repository

@@ -10,14 +10,9 @@ using CalmeFen.POS.Model;
 using CalmeFen.POS.Core;
 //
 using CalmeFen.Interfaces;
-using CalmeFen.Libs.Sincronizacion;
 using CalmeFen.Libs;
 //
-using CalmeFen.POS.Model.Libs;
 
-using CalmeFen.Positivos.Interfaces;
-using CalmeFen.Positivos.Repository;
-using CalmeFen.Positivos.Model;
 
  /// <summary>
  /// Entity: RepUbicacionPorSucursal

@@ -6,7 +6,6 @@ using CalmeFen.POS.Repository;
 using CalmeFen.Libs;
 using System.Collections.Generic;
 using CalmeFen.POS.Business.Models;
-using CalmeFen.POS.Core.Sync;
 
 namespace CalmeFen.POS.Business.Helpers
 {

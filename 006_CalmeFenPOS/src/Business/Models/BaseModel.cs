@@ -1,3 +1,4 @@
+using System;
 using CalmeFen.Interfaces;
 
 namespace CalmeFen.POS.Business.Models
@@ -23,14 +24,23 @@ namespace CalmeFen.POS.Business.Models
         /// </summary>
         public abstract InstanceKey key { get; }
 
-        public abstract void EnableLazyLoading(ICoordinator coordinator, IContext context);
+        public virtual void EnableLazyLoading(ICoordinator coordinator, IContext context)
+        {
+            throw new NotImplementedException();
+        }
 
-        public abstract bool Equals(IInstance o, bool recursive);
+        public virtual bool Equals(IInstance o, bool recursive)
+        {
+            throw new NotImplementedException();
+        }
 
         /// <summary>
         /// Fills properties from loosely typed data; repoInstances is passed so related instances
         /// can be resolved while loading.
         /// </summary>
-        public abstract void FillFromDynamics(IContext context, dynamic data, RepoInstanceBag repoInstances);
+        public virtual void FillFromDynamics(IContext context, dynamic data, RepoInstanceBag repoInstances)
+        {
+            throw new NotImplementedException();
+        }
     }
 }
