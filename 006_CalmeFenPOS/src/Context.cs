@@ -76,13 +76,13 @@ namespace CalmeFen.POS
         public string MapPath(string p)
         {
             // The leading slash is dropped because Path.Combine would treat "/x" as rooted and
-            // ignore the root path. For example, "/img/a.png" becomes root\img/a.png.
+            // ignore the root path. For example, "/img/a.png" becomes root/img/a.png.
             if (p.StartsWith("/"))
             {
                 p = p.Substring(1);
             }
 
-            return Path.Combine(this._rootPath + "\\", p);
+            return Path.Combine(this._rootPath, p);
         }
 
         public void IncrementSchemaVersion()

@@ -144,9 +144,9 @@ namespace CalmeFen.POS.Business
                 // The database file is copied into a DBZIP folder next to it and that whole folder
                 // is zipped into base.db.zip beside it.
                 string pathDirRoot = info.Directory.FullName;
-                string pathDir = pathDirRoot + "\\DBZIP";
+                string pathDir = Path.Combine(pathDirRoot, "DBZIP");
                 string nombreDB = "base.db.zip";
-                string pathZip = pathDirRoot + "\\" + nombreDB;
+                string pathZip = Path.Combine(pathDirRoot, nombreDB);
                 if (Directory.Exists(pathDir))
                 {
                     // CreateFromDirectory throws if the zip already exists, so any earlier one is

@@ -3,9 +3,9 @@ using System.Linq;
 
 namespace CalmeFen.POS.Core
 {
-    class CommonUtils
+    static class CommonUtils
     {
-        internal static int CountOfNullable<T>(IEnumerable<T> col)
+        internal static int CountOfNullable<T>(this IEnumerable<T> col)
         {
             if (col == null)
                 return 0;

@@ -159,12 +159,11 @@ namespace CalmeFen.POS.Core
                 }
                 else
                 {
-                    // Built with a backslash separator, so these paths assume Windows.
-                    path = _posRootPath + "\\pos" + _clientConfiguration.SchemaId.ToString() + ".v2.db";
+                    path = Path.Combine(_posRootPath, "pos" + _clientConfiguration.SchemaId.ToString() + ".v2.db");
                 }
             }
             else
-                path = _clientConfiguration.DatabasePath + "\\pos" + _clientConfiguration.SchemaId.ToString() + ".v2.db";
+                path = Path.Combine(_clientConfiguration.DatabasePath, "pos" + _clientConfiguration.SchemaId.ToString() + ".v2.db");
             
             // VALIDATION: Ensure parent directory exists with detailed logging
             var directory = Path.GetDirectoryName(path);

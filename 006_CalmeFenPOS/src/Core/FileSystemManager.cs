@@ -64,15 +64,11 @@ namespace CalmeFen.POS.Core
         /// </summary>
         public static string GetCacheFileName(string key, IContext context)
         {
-            String rootUri = context.MapPath("") + "\\";
-            // The backslash was already appended, so this comparison can match only if MapPath
-            // returns something that ends up as exactly "/".
-            if (rootUri == "/")
-                rootUri = "";
-            if (!System.IO.Directory.Exists(rootUri + "/cache"))
-                System.IO.Directory.CreateDirectory(rootUri + "/cache");
+            String rootUri = context.MapPath("");
+            if (!System.IO.Directory.Exists(Path.Combine(rootUri, "cache")))
+                System.IO.Directory.CreateDirectory(Path.Combine(rootUri, "cache"));
 
-            return rootUri + "/cache/" + context.schemaName + "_" + key + ".cache";
+            return Path.Combine(rootUri, "cache", context.schemaName + "_" + key + ".cache");
         }
 
         /// <summary>

@@ -35,6 +35,14 @@ namespace CalmeFen.POS.Core
             return HTTPUtils.CallRPC(ServerURL(clientConfiguration) + endpoint, data, null, method, "Bearer " + token, context, contentType);
         }
 
+        /// <summary>
+        /// Same call as CallAuthenticatedRPC, against the given host instead of the configured one.
+        /// </summary>
+        public static HTTPUtils.CallRPCResponse CallAuthenticatedRPCAtHost(string host, string endpoint, object data, string method, IContext context)
+        {
+            return HTTPUtils.CallRPC(host + endpoint, data, null, method, "Bearer " + token, context);
+        }
+
         public static void SetToken(string token)
         {
             ServerConnectionManager.token = token;

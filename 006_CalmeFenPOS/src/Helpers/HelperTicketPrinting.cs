@@ -1,6 +1,7 @@
 using DriversPOSCommon;
 using System;
 using System.Diagnostics;
+using System.IO;
 using CalmeFen.Interfaces;
 using CalmeFen.Libs;
 using CalmeFen.POS.Repository;
@@ -52,8 +53,8 @@ namespace CalmeFen.POS.Helpers
                 // Any driver whose name contains "hasar" runs through HASAR.EXE; others run an exe
                 // named after the driver with the .DLL suffix removed.
                 string driverEXE = driver.ToLower().Contains("hasar")
-                    ? $"{driverPath}\\HASAR.EXE"
-                    : $"{driverPath}\\{exe}.EXE";
+                    ? Path.Combine(driverPath, "HASAR.EXE")
+                    : Path.Combine(driverPath, $"{exe}.EXE");
 
                 // The JSON is URI-escaped so that it passes as a single argument with no spaces or
                 // quotes; HASAR gets the driver name first.
@@ -84,6 +85,7 @@ namespace CalmeFen.POS.Helpers
 
             Process p = new Process();
             startInfo.RedirectStandardOutput = true;
+            startInfo.StandardOutputEncoding = System.Text.Encoding.UTF8;
             startInfo.UseShellExecute = false;
             startInfo.CreateNoWindow = true;
             p.StartInfo = startInfo;

@@ -53,6 +53,8 @@ namespace CalmeFen.POS.Model
 
 		public string Host { get; set; }
 
+		public string NewApiHost { get; set; }
+
 		public bool SaldodeCaja { get; set; }
 
 		public string ObservacionesDefault { get; set; }

@@ -55,6 +55,7 @@ namespace CalmeFen.POS.Model
 			SEÑAR = 1,
 			FACTURARTODO = 2,
             RESERVADODESDEVENDEDOR = 5,
+            ParaRecuperar = RESERVADODESDEVENDEDOR,
 		}
 
 		public bool? ORDV_POS { get; set; }

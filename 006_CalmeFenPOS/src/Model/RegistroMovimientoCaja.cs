@@ -45,6 +45,12 @@ namespace CalmeFen.POS.Model
         public String COBR_ARTICULOS { get; set; }
         public String COBR_VENDEDOR_NOMBRE { get; set; }
 
+        /// <summary>
+        /// The order's documents as text, filled by HelperComprobante; not stored.
+        /// </summary>
+        [JsonIgnore]
+        public String COMPROBANTE { get; set; }
+
 
         public bool Equals(IInstance o, bool recursive)
         {

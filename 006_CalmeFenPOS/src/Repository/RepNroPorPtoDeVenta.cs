@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.Common;
@@ -44,6 +45,28 @@ namespace CalmeFen.POS.Repository
         public IInstance GetEmptyInstance()
         {
             return new NroPorPtoDeVenta();
+        }
+
+        public IInstance GetInstance(IContext context, long id, bool recursive = false)
+        {
+            var pars = new List<DbParameter>() { DatabaseAccess.CreateParameterLong("@id", id) };
+            DataRow dr = DatabaseAccess.GetDataRow("SELECT * FROM ENT_NRO_POR_PTO_DE_VENTA WHERE ID = @id", DatabaseManager.Instance.ConnectionString, context, pars);
+            return dr == null ? null : GetFromDR(dr, context);
+        }
+
+        public IInstance GetInstance(IContext context, InstanceKey id, bool recursive = false)
+        {
+            throw new NotImplementedException();
+        }
+
+        public void LoadFKs(IInstance instance, RepoInstanceBag repoInstances, IContext context)
+        {
+            throw new NotImplementedException();
+        }
+
+        public void CompareAndUpdate(IInstance iSource, IInstance iDest, IContext context)
+        {
+            throw new NotImplementedException();
         }
 
         public void SaveInstance(IInstance instance, IContext context, bool forceInsert = false)

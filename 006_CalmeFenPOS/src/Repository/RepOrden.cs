@@ -310,5 +310,33 @@ namespace CalmeFen.POS.Repository
             CalmeFen.Libs.DatabaseAccess.ExecuteSQL("DELETE FROM ENT_ORDEN_DE_VENTA"
                  , null, DatabaseManager.Instance.ConnectionString,context);
         }
+
+        public IInstance GetInstance(IContext context, InstanceKey id, bool recursive = false)
+        {
+            throw new NotImplementedException();
+        }
+
+        public void LoadFKs(IInstance instance, RepoInstanceBag repoInstances, IContext context)
+        {
+            throw new NotImplementedException();
+        }
+
+        public void CompareAndUpdate(IInstance iSource, IInstance iDest, IContext context)
+        {
+            throw new NotImplementedException();
+        }
+
+        public IEnumerable<IInstance> DeserializeInstances(string res)
+        {
+            return CalmeFen.Libs.JSonUtils.DeserializeObject<IEnumerable<OrdenVenta>>(res);
+        }
+
+        public long GetInstancesCount(IContext context, string filter)
+        {
+            string strCmd = "SELECT COUNT(1) FROM ENT_ORDEN_DE_VENTA ";
+            if (!string.IsNullOrEmpty(filter))
+                strCmd = strCmd + " WHERE " + filter;
+            return YUtils.UnboxFromDbInt64(CalmeFen.Libs.DatabaseAccess.ExecuteScalar(strCmd, null, DatabaseManager.Instance.ConnectionString, context)).Value;
+        }
     }
 }

@@ -10,7 +10,7 @@ namespace CalmeFen.POS.Repository
 {
 	public class RepTarjetaConCarga : IRepository
 	{
-		public static IEnumerable<TarjetaConCarga> GetInstances(IContext context, string filter)
+		public static IEnumerable<TarjetaConCarga> GetInstances(IContext context, string filter, List<System.Data.Common.DbParameter> parameters = null)
 		{
 			// The filter is raw SQL after WHERE; null or empty selects the whole table.
 			string sql = @"SELECT * FROM ENT_TARJETA_CON_CARGA ";
@@ -18,7 +18,7 @@ namespace CalmeFen.POS.Repository
 				sql += " WHERE " + filter;
 
 			// Deferred: the table is fetched now, but rows become objects only when enumerated.
-			return DatabaseAccess.GetDataTable(sql, DatabaseManager.Instance.ConnectionString, context).AsEnumerable().Select(delegate (DataRow dr) {
+			return DatabaseAccess.GetDataTable(sql, DatabaseManager.Instance.ConnectionString, context, parameters).AsEnumerable().Select(delegate (DataRow dr) {
 				return GetFromDR(dr, context);
 			});
 		}

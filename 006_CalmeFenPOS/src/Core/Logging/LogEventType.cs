@@ -74,5 +74,16 @@ namespace CalmeFen.POS.Core.Logging
         CacheMiss,
         CacheUpdated,
         CacheCleared,
+
+        // Security audit
+        UserLogIn,
+        UserLogInFail,
+
+        // Client (WPF front end)
+        ClientPartialUpload,
+        ClientCancellation,
+        ClientCancel,
+        ClientBusiness,
+        ClientHost,
     }
 }

@@ -60,7 +60,7 @@ namespace CalmeFen.POS.Core.Services
             }
 
             // The default is looked up by its AFIP document number, not by its local id.
-            return RepTipoDeDocumento.GetInstances(context, "TIDD_NUMERO_AFIP =" + ((long)EnumDocumento.DNI))
+            return RepTipoDeDocumento.GetInstances(context, "TIDD_NUMERO_AFIP =" + ((long)EnumTipoDocumento.DNI))
                                          .FirstOrDefault();
         }
 

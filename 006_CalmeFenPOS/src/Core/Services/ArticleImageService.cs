@@ -116,7 +116,7 @@ namespace CalmeFen.POS.Core.Services
                 {
                     var body = BuildQueryBody(page, m.LastSweepUtc);
 
-                    ServerResponse respuesta = ServerConnectionManager.CallAuthenticatedRPC(
+                    HTTPUtils.CallRPCResponse respuesta = ServerConnectionManager.CallAuthenticatedRPC(
                         "/api/public/MATERIAL/query?schemaId=" + clientConfiguration.SchemaId,
                         body, "POST", clientConfiguration, context);
 

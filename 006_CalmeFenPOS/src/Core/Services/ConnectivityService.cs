@@ -44,11 +44,11 @@ namespace CalmeFen.POS.Core.Services
 
             // The new host uses CallAuthenticatedRPCAtHost and does not receive the
             // clientConfiguration. The legacy route uses the "AccountApi" capitalization.
-            string content = !string.IsNullOrEmpty(clientConfiguration.NewApiHost)
+            object content = !string.IsNullOrEmpty(clientConfiguration.NewApiHost)
                 ? ServerConnectionManager.CallAuthenticatedRPCAtHost(clientConfiguration.NewApiHost, "/api/accountapi/GetLoginInformation", parameters, "GET", context).content
                 : ServerConnectionManager.CallAuthenticatedRPC("/api/AccountApi/GetLoginInformation", parameters, "GET", clientConfiguration, context).content;
 
-            return JSonUtils.DeserializeObject<LoginInformation>(content);
+            return JSonUtils.DeserializeObject<LoginInformation>((string)content);
         }
     }
 }

@@ -60,8 +60,12 @@ namespace CalmeFen.POS.Core.Services
             return addedOneColumn;
         }
 
-        public static void EnsureSchema(IContext context)
+        /// <summary>
+        /// Returns the tables that were given missing columns; the sync brings those in full.
+        /// </summary>
+        public static System.Collections.Generic.IList<string> EnsureSchema(IContext context)
         {
+            var changed = new System.Collections.Generic.List<string>();
             foreach (string name in new System.Collections.Generic.List<string> {
                 "CLIENTE_POS",
                 "STOCK",
@@ -96,8 +100,10 @@ namespace CalmeFen.POS.Core.Services
                 "VENDEDORES_HABITUALE"
                     })
             {
-                CheckTableOrCreate(context, name);
+                if (CheckTableOrCreate(context, name))
+                    changed.Add(name);
             }
+            return changed;
         }
     }
 }

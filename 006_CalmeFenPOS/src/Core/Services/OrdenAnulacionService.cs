@@ -1,6 +1,7 @@
 using System;
 using DriversPOSCommon;
 using CalmeFen.Interfaces;
+using CalmeFen.Libs;
 using CalmeFen.POS.Business.Models;
 using CalmeFen.POS.Core.Helpers;
 using CalmeFen.POS.Helpers;

@@ -24,7 +24,7 @@ namespace CalmeFen.POS.Core.Services
             string uri = "/api/public/ORDEN_DE_VENTA/search?schemaId=" + context.schemaId
                 + "&ORDV_NRO_FACTURA=" + Uri.EscapeDataString(nroFactura.ToString());
 
-            ClientResponse response = ServerConnectionManager.CallAuthenticatedRPC(uri, parameters, "GET", clientConfiguration, context);
+            HTTPUtils.CallRPCResponse response = ServerConnectionManager.CallAuthenticatedRPC(uri, parameters, "GET", clientConfiguration, context);
 
             return ParsearResultados(response?.content as string)
                 .Where(c => c.NroFactura == nroFactura)
@@ -77,7 +77,7 @@ namespace CalmeFen.POS.Core.Services
         {
             var rep = new RepOrden(context, clientConfiguration);
 
-            var local = rep.GetInstances(context, "REMOTEID = " + remoteId, true).FirstOrDefault();
+            var local = (OrdenVenta)rep.GetInstances(context, "REMOTEID = " + remoteId, true).FirstOrDefault();
             if (local != null && (local.ORDV_ANULADA ?? false))
             {
                 throw new InvalidOperationException("El comprobante ya figura como anulado en este POS. No se puede anular dos veces.");
@@ -111,10 +111,10 @@ namespace CalmeFen.POS.Core.Services
                 ["id"] = remoteId.ToString(),
             };
 
-            ClientResponse response = ServerConnectionManager.CallAuthenticatedRPC(
+            HTTPUtils.CallRPCResponse response = ServerConnectionManager.CallAuthenticatedRPC(
                 "/api/InstancesAPI/GetInstanceFull", parameters, "GET", clientConfiguration, context);
 
-            return YUtils.StringToBool((string)response.content);
+            return (string)response.content;
         }
 
         /// <summary>
