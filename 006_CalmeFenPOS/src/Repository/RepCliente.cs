@@ -386,7 +386,8 @@ namespace CalmeFen.POS.Repository
 
         public void DeleteInstance(IContext context, IInstance instance)
         {
-            throw new NotImplementedException();
+            var parameters = new List<DbParameter> { DatabaseAccess.CreateParameterLong("@Id", instance.id) };
+            DatabaseAccess.ExecuteSQL("DELETE FROM ENT_CLIENTE_POS WHERE CLIE_ID = @Id", parameters, DatabaseManager.Instance.ConnectionString, context);
         }
 
         public void CompareAndUpdate(IInstance iSource, IInstance iDest, IContext context)

@@ -295,7 +295,8 @@ namespace CalmeFen.POS.Repository
         public IInstance DeserializeInstance(string res, long idLocal, int idRemoto)
         {
             OrdenVenta s = CalmeFen.Libs.JSonUtils.DeserializeObject<OrdenVenta>(res);
-            s.id = idLocal;
+            // A local id of 0 means the order is not here yet: it is inserted.
+            s.id = idLocal != 0 ? idLocal : (long?)null;
             s.remoteId = idRemoto;
             s.keep = true;
             // Saved before processing, so what the database holds is the order as received;

@@ -124,7 +124,7 @@ namespace CalmeFen.POS.Business.Models
             }
         }
 
-        public override string entityName { get { return "CLIENTE"; } }
+        public override string entityName { get { return "CLIENTE_POS"; } }
 
         /// <summary>
         /// Example: name "Ana", code "12", CUIT "20-1" gives "Ana(12) - 20-1"; empty parts are
