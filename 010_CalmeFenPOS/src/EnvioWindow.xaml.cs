@@ -8,9 +8,6 @@ using CalmeFen.POS.Repository;
 using CalmeFen.POS.Business.Models;
 using System.Collections.ObjectModel;
 using CalmeFen.POS.Business.Presenters;
-using CalmeFen.POS.Controller;
-using CalmeFen.POS.Business.Controller;
-using CalmeFen.POS.Business.Data;
 using Telerik.Windows.Controls;
 using CalmeFen.POS.Business.Helpers;
 
@@ -58,11 +55,11 @@ namespace CalmeFen.POS
             InitializeComponent();
             context = General.GetContext();
 
-            docs = RepTipoDeDocumento.GetInstances(context);
+            docs = RepTipoDeDocumento.GetInstances(context, "");
             tipoDoc = new ObservableCollection<TipoDeDocumentoModel>(from TipoDeDocumentoModel t in docs select t);
             ClieTipoDoc.ItemsSource = tipoDoc;
 
-            paises = RepPais.GetInstances(context);
+            paises = RepPais.GetInstances(context, "");
             paisLista = new ObservableCollection<PaisModel>(from PaisModel t in paises select t);
             CliePais.ItemsSource = paisLista;
 

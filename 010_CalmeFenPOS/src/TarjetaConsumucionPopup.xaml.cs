@@ -7,7 +7,6 @@ using System.Windows.Input;
 using CalmeFen.Libs;
 using CalmeFen.POS;
 using CalmeFen.POS.Business.Helpers;
-using CalmeFen.POS.Business.Tools;
 
 namespace CalmeFen.POS
 {

@@ -1,14 +1,10 @@
 using System.Collections.ObjectModel;
 using System.Linq;
 using System.Windows;
-using CalmeFen.Models;
 using CalmeFen.POS.App_GlobalResources;
-using CalmeFen.POS.FormElectronicTicket;
 using CalmeFen.POS.Helper.Validator;
 using CalmeFen.POS.Model;
 using CalmeFen.POS.Repository;
-using CalmeFen.POS.Ventas;
-using CalmeFen.POS.Ventas.Helpers;
 
 namespace CalmeFen.POS.Helpers
 {

@@ -95,7 +95,7 @@ namespace CalmeFen.POS.Helpers
             if (customer.TIDD_ID_TIDD.HasValue)
             {
                 var tipoDoc = General.GetTipoDocumentoAFIPFromId((long)customer.TIDD_ID_TIDD);
-                return tipoDoc.TIDD_NUMERO_AFIP == EnumTipoDocumento.Cuit;
+                return tipoDoc.TIDD_NUMERO_AFIP == EnumTipoDocumento.CUIT;
             }
             return false;
         }

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Data.Common;
 using System.Linq;
-using Telerik.Windows.Controls.Primitives;
 using CalmeFen.Libs;
 using CalmeFen.POS.App_GlobalResources;
 using CalmeFen.POS.Core;

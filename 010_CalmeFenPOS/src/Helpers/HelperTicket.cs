@@ -3,7 +3,6 @@ using System.Windows;
 using CalmeFen.Interfaces;
 using CalmeFen.POS.Business.Models;
 using CalmeFen.POS.Core;
-using CalmeFen.POS.ficha;
 using CalmeFen.POS.Model;
 
 namespace CalmeFen.POS.Helpers

@@ -7,7 +7,6 @@ using CalmeFen.POS;
 using CalmeFen.POS.Business.Interfaces;
 using CalmeFen.POS.Business.Interfaces.IViews;
 using CalmeFen.POS.Business.Presenters;
-using CalmeFen.POS.Business.Tools;
 using System.Windows;
 
 namespace CalmeFen.POS.Windows

@@ -20,7 +20,6 @@ using CalmeFen.Interfaces;
 using CalmeFen.Libs;
 using System.Printing;
 using System.Windows.Media.Animation;
-using CalmeFen.Libs.Printers;
 using CalmeFen.Libs.Std;
 
 namespace CalmeFen.POS.Windows
@@ -116,7 +115,7 @@ namespace CalmeFen.POS.Windows
 
         private void General_LogStatus(string text, int level, int progress)
         {
-            Application.Current.Dispatcher.Invoke(() =>
+            System.Windows.Application.Current.Dispatcher.Invoke(() =>
             {
                 statusText.Text = text;
                 statusProgress.Value = progress;

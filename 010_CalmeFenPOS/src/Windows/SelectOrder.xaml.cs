@@ -1,10 +1,8 @@
 namespace CalmeFen.POS.Windows
 {
     using CalmeFen.POS.Business.Interfaces.IViews;
-    using CalmeFen.POS.Business.Interfaces.Models;
     using CalmeFen.POS.Business.Presenters;
     using CalmeFen.POS.ControlWrappers;
-    using CalmeFen.POS.Libs;
 
     using System;
     using System.Windows;
@@ -47,7 +45,7 @@ namespace CalmeFen.POS.Windows
             set { base.Presenter = value; }
         }
 
-        public ITimer Timer
+        public CalmeFen.POS.Business.Interfaces.IViews.ITimer Timer
         {
             get
             {

@@ -8,7 +8,6 @@ namespace CalmeFen.POS.Windows
     using System.Windows.Threading;
 
     using CalmeFen.POS.Business.Interfaces.IViews;
-    using CalmeFen.POS.Business.Interfaces.Models;
     using CalmeFen.POS.Business.Presenters;
     using CalmeFen.POS.ControlWrappers;
     using CalmeFen.POS.Model;

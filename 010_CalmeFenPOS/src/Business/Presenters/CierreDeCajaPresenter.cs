@@ -3,7 +3,6 @@ using System;
 using System.Windows.Forms;
 using CalmeFen.POS.Business.Interfaces.IViews;
 using CalmeFen.POS.Business.Models;
-using CalmeFen.POS.Constants;
 
 namespace CalmeFen.POS.Business.Presenters
 {

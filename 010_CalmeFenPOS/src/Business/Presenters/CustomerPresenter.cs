@@ -359,7 +359,7 @@ namespace CalmeFen.POS.Business.Presenters
             var repCliente = new RepCliente();
             // Saves as new when there is no id or the id is not yet stored locally, such as a
             // customer just created remotely.
-            bool saveAsNew = !customer.id.HasValue || repCliente.GetInstance(this.Context, customer.id.Value, exacta: false) == null;
+            bool saveAsNew = !customer.id.HasValue || repCliente.GetInstance(this.Context, customer.id.Value, recursive: false) == null;
             RepCliente.SaveInstance(customer, this.Context, saveAsNew);
         }
     }

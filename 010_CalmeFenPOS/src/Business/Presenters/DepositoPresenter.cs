@@ -1,5 +1,4 @@
 using System.Collections.ObjectModel;
-using CalmeFen.POS.Constants;
 using CalmeFen.POS.Business.Interfaces.IViews;
 using CalmeFen.POS.Core.Services;
 using CalmeFen.POS.Business.Models;

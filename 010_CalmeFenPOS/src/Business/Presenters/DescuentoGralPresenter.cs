@@ -1,5 +1,4 @@
 using CalmeFen.POS.Business.Interfaces.IViews;
-using CalmeFen.POS.Views;
 
 namespace CalmeFen.POS.Business.Presenters
 {

@@ -222,7 +222,7 @@ namespace CalmeFen.POS.Business.Presenters
             General.GetContext().login = username;
             var context = General.GetContext();
 
-            View.BusyIndicator.InformProgress("Login exitoso...");
+            View.BusyIndicator.InformProgress("Login exitoso...", 0);
 
             Task.Run(() =>
             {
@@ -238,7 +238,7 @@ namespace CalmeFen.POS.Business.Presenters
                     if (General.loginInformation == null || !General.loginInformation.offLineLogin)
                     {
                         var loginInformation = JSonUtils.DeserializeObject<LoginInformation>
-                            (ServerConnectionManager.CallAuthenticatedRPC("/api/AccountApi/GetLoginInformation", getLoginUserRequest, "GET", General.clientConfiguration, context).content);
+                            (ServerConnectionManager.CallAuthenticatedRPC("/api/AccountApi/GetLoginInformation", getLoginUserRequest, "GET", General.clientConfiguration, context).content as string);
 
                         // Si el servidor indica otro host, se actualiza la configuración y se reinicia el login
                         if (!string.IsNullOrEmpty(loginInformation.host) && loginInformation.host != General.clientConfiguration.Host)
@@ -288,12 +288,12 @@ namespace CalmeFen.POS.Business.Presenters
                             General.loginInformation.schemaName);
                     }
 
-                    View.BusyIndicator.InformProgress($"¡Bienvenido {General.loginInformation.userName}!");
+                    View.BusyIndicator.InformProgress($"¡Bienvenido {General.loginInformation.userName}!", 0);
                     // Holds the welcome message on screen for one second before sync messages
                     // replace it.
                     System.Threading.Thread.Sleep(1000);
 
-                    View.BusyIndicator.InformProgress("Sincronizando datos... ");
+                    View.BusyIndicator.InformProgress("Sincronizando datos... ", 0);
 
                     // Descargar logo
                     General.DownLoadLogo();
@@ -317,7 +317,7 @@ namespace CalmeFen.POS.Business.Presenters
                         }
                     }
 
-                    View.BusyIndicator.InformProgress("Depurando órdenes de ayer...");
+                    View.BusyIndicator.InformProgress("Depurando órdenes de ayer...", 0);
                     // Runs even when sync was skipped, so offline logins also drop the previous
                     // day's orders.
                     new RepOrden(General.GetContext(), General.clientConfiguration).DeleteYesterdayInstances(General.GetContext());
@@ -376,7 +376,7 @@ namespace CalmeFen.POS.Business.Presenters
                 password,
                 General.clientConfiguration,
                 context,
-                allowOfflineFallback: true,
+                allowOfflineLogin: true,
                 offlineLoginPrompt: offlineLoginPrompt).GetAwaiter().GetResult();
 
             // The token is stored only for online success; offline logins leave the previous token
@@ -450,36 +450,14 @@ namespace CalmeFen.POS.Business.Presenters
         }
 
         /// <summary>
-        /// Esta propiedad llena la propiedad Content de el box que dice la version del software.
-        /// Primero se intenta extraer el release actual de la configuración de ClickOnce, pero si no
-        /// se retorna la version de el assembly.
+        /// Esta propiedad llena la propiedad Content de el box que dice la version del software,
+        /// la version de el assembly.
         /// </summary>
         public string Version
         {
             get
             {
-                string name;
-                // ClickOnce deployments show the published version; any failure reading it gives
-                // "[No definida]" rather than the assembly version.
-                if (System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed)
-                {
-                    try
-                    {
-                        name = System.Deployment.Application.ApplicationDeployment.CurrentDeployment.CurrentVersion.Major + "." +
-                            System.Deployment.Application.ApplicationDeployment.CurrentDeployment.CurrentVersion.Minor + "." +
-                            System.Deployment.Application.ApplicationDeployment.CurrentDeployment.CurrentVersion.Build + "." +
-                            System.Deployment.Application.ApplicationDeployment.CurrentDeployment.CurrentVersion.Revision;
-                        return name;
-                    }
-                    catch
-                    {
-                        return "[No definida]";
-                    }
-                }
-                else
-                {
-                    return System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString();
-                }
+                return System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString();
             }
         }
     }

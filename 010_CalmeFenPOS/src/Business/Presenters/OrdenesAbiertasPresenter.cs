@@ -228,8 +228,8 @@ namespace CalmeFen.POS.Business.Presenters
                     }
                 };
                 orden.draft = false;
-                // useRemoteID false saves the order by its local identity.
-                new RepOrden(General.GetContext(), General.clientConfiguration).SaveInstance(orden, General.GetContext(), useRemoteID: false);
+                // forceInsert false saves the order by its local identity.
+                new RepOrden(General.GetContext(), General.clientConfiguration).SaveInstance(orden, General.GetContext(), forceInsert: false);
 
                 Refrescar();
             }
@@ -355,8 +355,8 @@ namespace CalmeFen.POS.Business.Presenters
                 order.ORDV_GUID,
                 order.ORDV_NRO_ORDEN,
                 order.Total ?? 0,
-                refaccionesStock: order.ORDV_CODIGO_POS != OrdenVenta.CodigoPos.ParaRecuperar,
-                imprimirNotaCredito: true,
+                restoresStock: order.ORDV_CODIGO_POS != OrdenVenta.CodigoPos.ParaRecuperar,
+                printsNC: true,
                 context: General.GetContext());
 
             try

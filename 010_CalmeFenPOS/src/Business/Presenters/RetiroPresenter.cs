@@ -43,7 +43,7 @@ namespace CalmeFen.POS.Business.Presenters
         protected override void AsignarValoresPorDefecto()
         {
             var cajaDefault = CajasDestino.Cast<Caja>()
-                .Where(d => d.id == General.clientConfiguration.CajaDestinoDefaultId)
+                .Where(d => d.id == System.Convert.ToInt64(General.clientConfiguration.CajaDestinoDefaultId))
                 .FirstOrDefault();
 
             View.ComboCajasDestino.SelectedItem = cajaDefault;
