@@ -9,6 +9,7 @@ using Avalonia.Markup.Xaml.MarkupExtensions;
 using Avalonia.Media;
 using Avalonia.Media.Immutable;
 using Avalonia.Styling;
+using Shapes = Avalonia.Controls.Shapes;
 
 namespace CompiledAvaloniaXaml
 {

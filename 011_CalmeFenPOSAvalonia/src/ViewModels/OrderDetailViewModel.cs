@@ -172,7 +172,7 @@ namespace CalmeFen.POS.Avalonia.ViewModels
         {
             int cantidad = 1;
             decimal porcentajeIva;
-            int cedi;
+            long? cedi;
 
             det.MATE_ID_MATE = m.id;
             det.MATE_ES_GENERICO = m.MATE_ES_GENERICO ?? false;

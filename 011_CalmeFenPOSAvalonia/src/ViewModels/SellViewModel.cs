@@ -491,6 +491,24 @@ public partial class SellViewModel : ViewModelBase
     }
 
     /// <summary>
+    /// Pasa a la orden el detalle, las devoluciones, el cliente, el vendedor y el tipo de
+    /// comprobante elegidos, recalcula las percepciones y refresca los totales.
+    /// </summary>
+    public void UpdateOrderObject()
+    {
+        Orden.Detalle = Detail.GetDetalleParaOrden();
+        Orden.Devoluciones = Devoluciones.GetDevolucionesParaOrden();
+        HelperCustomerOrder.SetCustomerToOV(SelectedCustomer, null, Orden);
+        Orden.VEHA_ID_VEHA = SelectedVendedor?.id;
+        Orden.ORDV_VEHA_NOMBRE = SelectedVendedor?.VEHA_NOMBRE;
+        Orden.CodigoVendedor = SelectedVendedor?.VEHA_CODIGO;
+        Orden.TIFA_ID_TIFA = SelectedTipoDeComprobante?.id;
+        Orden.TIFA_NOMBRE = SelectedTipoDeComprobante?.TIFA_NOMBRE;
+        HelperOrden.CalculatePercepciones(Orden, context);
+        UpdateTotals();
+    }
+
+    /// <summary>
     /// Recalcula los totales visibles de la orden a partir del detalle actual.
     /// </summary>
     private void UpdateTotals()
@@ -695,12 +713,16 @@ public partial class SellViewModel : ViewModelBase
         {
             this.Customers.Add(customer);
         }
+        // Setting the customer runs UpdateOrderObject, which writes the current selections into the
+        // order, so the order's own invoice type and seller are read first.
+        var tipoDeFacturaId = m.TIFA_ID_TIFA;
+        var vendedorId = m.VEHA_ID_VEHA;
         SelectedCustomer = customer;
         // These lookups yield null if the order's invoice type or seller is not in the current
         // lists. In particular, setting the customer above may already have narrowed
         // TiposDeComprobante.
-        SelectedTipoDeComprobante = this.TiposDeComprobante.FirstOrDefault(t => t.id == m.TIFA_ID_TIFA);
-        SelectedVendedor = this.Vendedores.FirstOrDefault(v => v.id == m.VEHA_ID_VEHA);
+        SelectedTipoDeComprobante = this.TiposDeComprobante.FirstOrDefault(t => t.id == tipoDeFacturaId);
+        SelectedVendedor = this.Vendedores.FirstOrDefault(v => v.id == vendedorId);
         OpenOrdersOpen = false;
         UpdateOrderObject();
         this.StatusMessage = $"Orden {m.ORDV_NRO_ORDEN} retomada.";
@@ -934,11 +956,11 @@ public partial class SellViewModel : ViewModelBase
         // reached after one of the marking branches.
         switch (HelperOrden.ClasificarFacturacion(Orden, manual, clientConfiguration.CtaCteBoton))
         {
-            case HelperOrden.FacturacionEscenario.SenaYaCobrada:
+            case HelperOrden.FacturacionEscenario.SeñaPorPagoPrevio:
                 // Ya estaba totalmente pagada: facturar como seña.
                 HelperOrden.MarcarSeñaPorPagoPrevio(Orden);
                 break;
-            case HelperOrden.FacturacionEscenario.Vuelto:
+            case HelperOrden.FacturacionEscenario.ConfirmarVuelto:
             {
                 // Without an interaction object, change due counts as cancelled, so no invoice is
                 // emitted.
@@ -959,10 +981,10 @@ public partial class SellViewModel : ViewModelBase
                 HelperOrden.MarcarFacturarTodo(Orden);
                 break;
             }
-            case HelperOrden.FacturacionEscenario.Completo:
+            case HelperOrden.FacturacionEscenario.FacturarTodo:
                 HelperOrden.MarcarFacturarTodo(Orden);
                 break;
-            case HelperOrden.FacturacionEscenario.Vacio:
+            case HelperOrden.FacturacionEscenario.ConfirmarEmitirSinCobros:
                 // Emitir sin pagos: confirmación.
                 if (Interaction != null && !await Interaction.ConfirmAsync(
                         "No se registraron cobros. ¿Quiere emitir de todos modos?", ""))
@@ -971,10 +993,10 @@ public partial class SellViewModel : ViewModelBase
                 }
                 HelperOrden.MarcarFacturarTodo(Orden);
                 break;
-            case HelperOrden.FacturacionEscenario.SinCobros:
+            case HelperOrden.FacturacionEscenario.RechazarSinCobros:
                 WarningRaised?.Invoke("No se puede emitir sin cobros.");
                 return;
-            case HelperOrden.FacturacionEscenario.Pendiente:
+            case HelperOrden.FacturacionEscenario.ConfirmarSeña:
             {
                 if (Interaction != null && !await Interaction.ConfirmAsync(
                         "Existe un pendiente de pago. ¿Quiere emitir una seña?", ""))
@@ -997,7 +1019,7 @@ public partial class SellViewModel : ViewModelBase
             WarningRaised?.Invoke(validacion.message);
             // Descuento de detalle sobre el tope: se pide autorización; sin
             // motivo de rechazo se habilita emitir.
-            if (validacion.code == OrderValidationResult.OrderValidationCode.DescuentoExcedeTope && Interaction != null)
+            if (validacion.code == OrderValidationResult.OrderValidationCode.DiscountAuthorizationRequired && Interaction != null)
             {
                 // An empty reason from the authorization dialog means the discount was approved.
                 // Any text returned is the refusal, shown as a warning.
@@ -1057,7 +1079,9 @@ public partial class SellViewModel : ViewModelBase
             GuardarEImprimir(tipoFacturaId, condicionDeIVA, tipoDeDocumento));
         if (completed)
         {
+            var nroFactura = Orden.ORDV_NRO_FACTURA;
             NuevaOrden();
+            StatusMessage = $"Comprobante {nroFactura} emitido.";
         }
     }
 

@@ -1,8 +1,6 @@
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using CalmeFen.Interfaces;
-using CalmeFen.POS.Filters;
-using CalmeFen.POS.Libs;
 using CalmeFen.POS.Model;
 using CalmeFen.POS.Repository;
 
@@ -22,7 +20,7 @@ namespace CalmeFen.POS.Avalonia.ViewModels
 
 			RepRegistroMovimientoCaja rep = new(context);
 
-			IList<IInstance> lstMovimientos = rep.GetLastOperations(context);
+			IEnumerable<IInstance> lstMovimientos = rep.GetLastOperations(context);
 
 			foreach (IInstance item in lstMovimientos)
 			{

@@ -72,7 +72,7 @@ namespace CalmeFen.POS.Avalonia.Views
                 RepEscalamientoDeDescu.GetInstanceFromLogin(credentials.User, context),
                 credentials.User,
                 porcentajeDescuento,
-                ref result);
+                out result);
 
             // CheckDiscountAuthorization reports success with the text "Autorizado"; it becomes an
             // empty string because callers read empty as allowed and any other text as the reason
