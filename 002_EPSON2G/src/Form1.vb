@@ -7,6 +7,8 @@ Imports EPSON2GDLL
 
 Imports CalmeFen.Interfaces
 Imports CalmeFen.Libs
+' CalmeFen.Libs has an Application class too; Application here is the Windows Forms one.
+Imports Application = System.Windows.Forms.Application
 
 Public Class Form1
     Implements IProgress
@@ -28,6 +30,8 @@ Public Class Form1
             ' When an argument is given, it is taken as a URL-escaped JSON ticket. It is
             ' unescaped before it is deserialized, and the app exits without showing the form.
             If My.Application.CommandLineArgs.Count >= 1 Then
+                ' UTF-8 without a byte order mark, so the caller reads accented text as written.
+                Console.OutputEncoding = New System.Text.UTF8Encoding(False)
                 Dim myarg As String = My.Application.CommandLineArgs(0)
                 Dim cmd As String = Uri.UnescapeDataString(myarg)
                 Dim ticket As Ticket = JSonUtils.DeserializeObject(Of Ticket)(cmd)

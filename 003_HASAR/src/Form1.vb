@@ -27,6 +27,30 @@ Public Class Form1
         AddHandler Load, AddressOf Form1_Load
     End Sub
 
+    ''' <summary>
+    ''' Creates the printer object and fills the model list. With two arguments,
+    ''' HASAR.exe &lt;driver&gt; &lt;URL-escaped JSON ticket&gt;, it prints the ticket, writes the result
+    ''' to standard output and exits without showing the form; the model stays K_MODELO.
+    ''' </summary>
+    Private Sub Form1_Load(sender As Object, e As EventArgs)
+        ofh = New FiscalPrinterLib.HASAR
+        AddHandler ofh.ErrorFiscal, AddressOf ErrorFiscal
+        AddHandler ofh.ErrorImpresora, AddressOf ErrorImpresora
+        cmbPort.DataSource = [Enum].GetValues(GetType(ModelosDeImpresoras))
+
+        If My.Application.CommandLineArgs.Count >= 2 Then
+            ' UTF-8 without a byte order mark, so the caller reads accented text as written.
+            Console.OutputEncoding = New System.Text.UTF8Encoding(False)
+            Try
+                PrintTicket(JSonUtils.DeserializeObject(Of Ticket)(Uri.UnescapeDataString(My.Application.CommandLineArgs(1))))
+            Catch ex As Exception
+                ' Errors raised outside Emitir's own Try come back in the same JSON form.
+                Console.WriteLine(JSonUtils.SerializeObject(New DriverResponse With {.ErrorMessage = ex.Message}, False))
+            End Try
+            System.Windows.Forms.Application.Exit()
+        End If
+    End Sub
+
     Private Sub butEmitir_Click(sender As Object, e As EventArgs) Handles butEmitir.Click
         Try
 
@@ -277,6 +301,78 @@ Public Class Form1
     End Function
 
     ''' <summary>
+    ''' Same flow as Emitir for a credit note, which this printer prints as a non-fiscal
+    ''' homologated document (DNFH) referenced to ticket.comprobanteAsociado. Returns the
+    ''' DriverResponse as JSON, with the number the printer gave the note.
+    ''' </summary>
+    Private Function EmitirNC(ByVal ticket As Ticket) As Object
+        Dim response As New DriverResponse
+        CodigoErrorFiscal = 0
+        CodigoErrorImpresora = 0
+        response.Ok = False
+        ' Types that are not credit notes throw here, before the printer is used.
+        Dim tipoNC As DocumentosNoFiscales = TipoFacturaToTipoDNFHasar(ticket.tipoFactura)
+        ofh.Modelo = K_MODELO
+
+        ofh.kIVA = False
+        ofh.Puerto = ticket.port
+        ofh.Comenzar()
+
+        CompruebaEstadoDeImpresoraOCancela("conectando a la impresora", ofh)
+
+        ofh.TratarDeCancelarTodo()
+        CompruebaEstadoDeImpresoraOCancela("cancelando documentos anteriores", ofh)
+
+        If (ticket.customerDocumentNumber) Then
+            Dim dom As String = ticket.customerAddress
+            If String.IsNullOrEmpty(ticket.customerAddress) Then
+                dom = " "
+            End If
+            CType(ofh, IFiscal).DatosCliente(
+                ticket.customerName,
+                ticket.customerDocumentNumber,
+                TipoDocumentoToTipoDocumentoHasar(ticket.customerDocumentType),
+                TipoResponsabilidadIVAToTipoResponsabilidadIVAHasar(ticket.customerTipoResponsabilidadIVA),
+                dom
+                )
+            CompruebaEstadoDeImpresoraOCancela("enviando datos del cliente", ofh)
+        End If
+
+        Try
+            ofh.DocumentoDeReferencia = ticket.comprobanteAsociado
+            ofh.AbrirDNFH(tipoNC)
+            CompruebaEstadoDeImpresoraOCancela("abriendo nota de crédito", ofh)
+
+            Dim totalConIVA As Decimal
+            For Each item As DriversPOSCommon.TicketItem In ticket.items
+                ' Same unit price as in Emitir: IVA and internal tax included.
+                ofh.ImprimirItem(StringUtils.Left(item.title, 20),
+                                 item.quantity,
+                                 item.subtotal / item.quantity * (1 + item.alicIVA / 100) + item.subtotal * item.impuestoInterno / 100,
+                                 item.alicIVA,
+                                 item.impuestoInterno)
+                CompruebaEstadoDeImpresoraOCancela("agregando item", ofh)
+                totalConIVA += (item.subtotal * (1 + item.alicIVA / 100)) + (item.subtotal * item.impuestoInterno / 100)
+            Next
+
+            CType(ofh, IFiscal).ImprimirPago("Pago", CDbl(totalConIVA))
+            CompruebaEstadoDeImpresoraOCancela("imprimiendo pago", ofh)
+
+            Dim nroNC As Integer
+            ofh.CerrarDNFH(, nroNC)
+            CompruebaEstadoDeImpresoraOCancela("cerrando nota de crédito", ofh)
+            response.Number = nroNC
+            response.Ok = True
+
+        Catch ex As Exception
+            response.ErrorMessage = ex.Message
+            ofh.Abortar()
+        End Try
+        Return JSonUtils.SerializeObject(response, False)
+
+    End Function
+
+    ''' <summary>
     ''' Fiscal status is checked before printer status. The message names the step, e.g. "Error
     ''' agregando item: ...".
     ''' </summary>
@@ -487,13 +583,15 @@ Public Class Form1
 
     Private Sub PrintTicket(ByVal ticket As Ticket)
         ' A "Z" or "X" report takes precedence over tipoFactura; nothing else in the ticket is
-        ' used then.
+        ' used then, and the result is a DriverResponse with Ok.
         If (ticket.reporte = "Z") Then
             CierreZ(ticket.port)
+            Console.WriteLine(JSonUtils.SerializeObject(New DriverResponse With {.Ok = True}, False))
             Exit Sub
 
         ElseIf ticket.reporte = "X" Then
             CierreX(ticket.port)
+            Console.WriteLine(JSonUtils.SerializeObject(New DriverResponse With {.Ok = True}, False))
             Exit Sub
         End If
 
@@ -521,14 +619,14 @@ Public Class Form1
     End Sub
 
     Private Sub ErrorFiscal(ByVal flag As Integer)
-        ' The message box appears before the code is stored; the exception follows at the next
-        ' status check.
-        MessageBox.Show("Error fiscal: " & flag)
+        ' In the form the message box appears before the code is stored (none on the command
+        ' line, where no one could dismiss it); the exception follows at the next status check.
+        If My.Application.CommandLineArgs.Count < 2 Then MessageBox.Show("Error fiscal: " & flag)
         CodigoErrorFiscal = flag
     End Sub
 
     Private Sub ErrorImpresora(ByVal flag As Integer)
-        MessageBox.Show("Error impresora: " & flag)
+        If My.Application.CommandLineArgs.Count < 2 Then MessageBox.Show("Error impresora: " & flag)
         CodigoErrorImpresora = flag
     End Sub
 
@@ -545,7 +643,7 @@ Public Class Form1
 
     ''' <summary>
     ''' Prints each item's title and subtotal, formatted as currency in the current culture. No
-    ''' status check is made, and the result is always Nothing.
+    ''' status check is made, and the result is a DriverResponse JSON with Ok.
     ''' </summary>
     Private Function EmitirCambio(ticket As Ticket) As Object
         ofh.Modelo = K_MODELO
@@ -561,7 +659,7 @@ Public Class Form1
         Next
         CType(ofh, IFiscal).CerrarComprobanteNoFiscal()
 
-        Return Nothing
+        Return JSonUtils.SerializeObject(New DriverResponse With {.Ok = True}, False)
     End Function
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click

@@ -4,6 +4,8 @@ Imports System.IO
 Imports System.IO.Ports
 Imports CalmeFen.Interfaces
 Imports CalmeFen.Libs
+' CalmeFen.Libs has an Application class too; Application here is the Windows Forms one.
+Imports Application = System.Windows.Forms.Application
 
 ''' <summary>
 ''' Test form for the printer. It also serves as its IProgress receiver, since it passes itself to
@@ -131,6 +133,8 @@ Public Class Form1
         ' Command-line mode: the first argument is a URL-escaped JSON ticket, unescaped before
         ' deserializing. The app exits after that one ticket, whether it succeeds or fails.
         If My.Application.CommandLineArgs.Count >= 1 Then
+            ' UTF-8 without a byte order mark, so the caller reads accented text as written.
+            Console.OutputEncoding = New System.Text.UTF8Encoding(False)
             Try
                 Dim ticket As Ticket = JSonUtils.DeserializeObject(Of Ticket)(Uri.UnescapeDataString(My.Application.CommandLineArgs(0)))
 
@@ -142,9 +146,8 @@ Public Class Form1
                 Console.WriteLine(printer.Print(ticket, Nothing))
                 Application.Exit()
             Catch ex As Exception
-                ' The stack-trace box blocks until dismissed. Only then does the "ERROR:" line
-                ' reach standard output and the app exit.
-                MessageBox.Show(ex.StackTrace)
+                ' No message box here: the caller may have no screen to dismiss it. The "ERROR:"
+                ' line goes to standard output and the stack trace to the log.
                 Console.Out.WriteLine("ERROR:" + ex.Message)
                 Log.wl("HAS2G", ex, Nothing, 0)
                 Application.Exit()

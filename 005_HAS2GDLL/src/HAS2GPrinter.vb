@@ -83,7 +83,8 @@ Public Class HAS2GPrinter
         For Each item In ticket.items
             ofh.ImprimirTextoGenerico(atributos, item.title & " " & FormatCurrency(item.subtotal))
         Next
-        ofh.CerrarDocumento()
+        ' The slip's number, as EmitirTicket returns the receipt's.
+        Return ofh.CerrarDocumento().getNumeroComprobante
     End Function
 
     Public Overrides Function EmitirTicket(ByVal ticket As Ticket) As Integer?
@@ -378,8 +379,10 @@ Public Class HAS2GPrinter
     End Function
 
     Public Overrides Function ReporteElectronico(ByVal ticket As Ticket) As DriverResponse
+        ' getaudar.exe is taken from the program's folder, where Windows looks first; Mono looks
+        ' only in PATH.
         Dim startInfo As New ProcessStartInfo With {
-            .FileName = "getaudar.exe",
+            .FileName = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "getaudar.exe"),
             .WorkingDirectory = ticket.localFolder}
         ' Quotes are stripped from the IP so it cannot close the quoted argument early.
         Dim args As String = " -p """ & Replace(ticket.IP, """", "") & """"
@@ -409,8 +412,9 @@ Public Class HAS2GPrinter
             Throw New Exception(output)
         End If
 
-        ' Opens the export folder in the shell after a successful run.
-        Process.Start(ticket.localFolder)
+        ' Opens the export folder in the shell after a successful run (Windows only: Mono cannot
+        ' open a folder).
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Process.Start(ticket.localFolder)
         Return New DriverResponse With {.Ok = True}
     End Function
 
