@@ -80,13 +80,16 @@ namespace CalmeFen.Libs
 					// The reader is not disposed here; it is left open until the connection's
 					// using block ends.
 					var reader = command.ExecuteReader();
-					// Load would type a NUMERIC column by the values it holds and cut 12.5 to 12
-					// where most rows are whole numbers: money columns are typed by their declaration.
+					// Load would type a column by the value of the first row and cut a later 12.5 to
+					// 12: money columns are typed by their declaration, and a column whose first value
+					// is whole (a sum, say) keeps each value as it is stored.
 					for (int i = 0; i < reader.FieldCount; i++)
 					{
 						var declared = reader.GetDataTypeName(i).ToUpperInvariant();
-						if ((declared.StartsWith("NUMERIC") || declared.StartsWith("DECIMAL") || declared.StartsWith("MONEY")) && !dt.Columns.Contains(reader.GetName(i)))
-							dt.Columns.Add(reader.GetName(i), typeof(decimal));
+						var type = declared.StartsWith("NUMERIC") || declared.StartsWith("DECIMAL") || declared.StartsWith("MONEY") ? typeof(decimal)
+							: declared == "INTEGER" ? typeof(object) : null;
+						if (type != null && !dt.Columns.Contains(reader.GetName(i)))
+							dt.Columns.Add(reader.GetName(i), type);
 					}
 					dt.Load(reader);
 					return dt;

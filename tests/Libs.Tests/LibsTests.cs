@@ -41,6 +41,8 @@ namespace Libs.Tests
 
             var dt = DatabaseAccess.GetDataTable("SELECT * FROM T ORDER BY ID", cs, ctx);
             Assert.Equal(12.5m, dt.Rows[2]["PRECIO"]);
+            var calculado = DatabaseAccess.GetDataTable("SELECT PRECIO * 3 AS TRIPLE FROM T ORDER BY ID", cs, ctx);
+            Assert.Equal(37.5m, Convert.ToDecimal(calculado.Rows[2]["TRIPLE"]));
             Assert.Equal(3L, DatabaseAccess.ExecuteScalar("SELECT COUNT(*) FROM T", null, cs, ctx));
             var page = DatabaseAccess.GetPaginatedDataTable("ID, PRECIO", "T", "PRECIO > 1", "ID", "", 0, 1, null, cs, ctx);
             Assert.Equal(2L, page.Rows[0]["ID"]);

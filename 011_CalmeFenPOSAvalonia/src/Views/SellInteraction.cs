@@ -65,7 +65,7 @@ namespace CalmeFen.POS.Avalonia.Views
             if (!response.result)
                 return string.IsNullOrEmpty(response.error) ? "Usuario o contraseña incorrectos" : response.error;
 
-            // Starts null so that any outcome CheckDiscountAuthorization writes through ref is
+            // Starts null; the outcome CheckDiscountAuthorization writes through out is
             // what gets returned.
             string result = null;
             HelperOrden.CheckDiscountAuthorization(
