@@ -143,13 +143,14 @@ public partial class LoginViewModel : ViewModelBase
         }
 
         Inform("Verificando, creando o actualizando DB...");
-        DatabaseSchemaService.EnsureSchema(context);
+        // Tables that were given new columns are brought in full by the sync.
+        var forceSyncronize = DatabaseSchemaService.EnsureSchema(context);
 
         // An offline login skips the sync; only a permission error stops the login.
         if (!response.offline)
         {
             Inform("Sincronizando datos... ");
-            var result = SincronizeManager.Sincronize(new StatusProgress(this), clientConfiguration, context);
+            var result = SincronizeManager.Sincronize(new StatusProgress(this), clientConfiguration, context, forceSyncronize);
             if (result.errors != null && result.errors.Any(e => e.Contains("permisos")))
             {
                 return "No puede realizarse la sincronización por falta de permisos. Verifique que el usuario tenga el perfil POS";
