@@ -304,8 +304,9 @@ namespace CalmeFen.Libs
                     if (context != null) {
                         logpath = context.MapPath(@"logs/");
                     } else {
-                        // Every "\bin" is removed, so "C:\site\bin" becomes "C:\site\logs\".
-                        logpath = AssemblyDirectory.Replace(@"\bin", "") + @"\logs\";
+                        // Every "\bin" is removed, so "C:\site\bin" becomes "C:\site\logs\"; the
+                        // separator is the system's.
+                        logpath = Path.Combine(AssemblyDirectory.Replace(@"\bin", ""), "logs") + Path.DirectorySeparatorChar;
                     }
                 }
 
