@@ -53,7 +53,24 @@ namespace CalmeFen.POS.Core.Services
             SubirOrdenes(synchParams, clientConfiguration, context, sincronizador, result.errors);
             SincronizarClientes(progress, clientConfiguration, context, forceSyncronize != null && forceSyncronize.Contains("CLIENTE_POS"), result.errors);
 
-            var entidades = Entidades(context).ToList();
+            DescargarTablas(Entidades(context).ToList(), progress, clientConfiguration, context, sincronizador, result.errors);
+            progress?.InformProgress("Sincronización completa", 100);
+            return result;
+        }
+
+        public static void SincronizarProductos(IProgress progress, ClientConfiguration clientConfiguration, IContext context)
+        {
+            var errors = new List<string>();
+            DescargarTablas(Entidades(context).Where(e => e.entityName == "MATERIAL" || e.entityName == "STOCK").ToList(), progress, clientConfiguration, context, new Sincronizador(context), errors);
+            if (errors.Count > 0)
+                throw new Exception(string.Join(Environment.NewLine, errors));
+        }
+
+        /// <summary>
+        /// Each table is replaced by what the central holds; an error leaves that table as it was.
+        /// </summary>
+        private static void DescargarTablas(List<EntitySyncDefinition> entidades, IProgress progress, ClientConfiguration clientConfiguration, IContext context, Sincronizador sincronizador, List<string> errors)
+        {
             for (int i = 0; i < entidades.Count; i++)
             {
                 var e = entidades[i];
@@ -66,19 +83,10 @@ namespace CalmeFen.POS.Core.Services
                 }
                 catch (Exception ex)
                 {
-                    Log.wl("[SincronizeManager] " + e.entityName, ex, context, 3);
-                    sincronizador.ProcesarError(new SaveResultFull { error = ex.Message }, e.entityName, e.rep.GetEmptyInstance(), result.errors, e.entityName, "Error");
+                    Log.wl("[SincronizeManager] " + e.entityName, ex, context);
+                    sincronizador.ProcesarError(new SaveResultFull { error = ex.Message }, e.entityName, e.rep.GetEmptyInstance(), errors, e.entityName, "Error");
                 }
             }
-            progress?.InformProgress("Sincronización completa", 100);
-            return result;
-        }
-
-        public static void SincronizarProductos(IProgress progress, ClientConfiguration clientConfiguration, IContext context)
-        {
-            var errors = Sincronize(progress, clientConfiguration, context, new List<string> { "MATERIAL", "STOCK" }).errors;
-            if (errors.Count > 0)
-                throw new Exception(string.Join(Environment.NewLine, errors));
         }
 
         /// <summary>
@@ -112,7 +120,7 @@ namespace CalmeFen.POS.Core.Services
             }
             catch (Exception ex)
             {
-                Log.wl("[SincronizeManager] CLIENTE_POS", ex, context, 3);
+                Log.wl("[SincronizeManager] CLIENTE_POS", ex, context);
                 CustomerSyncTracker.MarkFailed(state, ex.Message, context, clientConfiguration);
                 if (errors == null)
                     throw;
