@@ -88,11 +88,15 @@ namespace CalmeFen.POS
 
         /// <summary>
         /// Validates and saves; the configuration becomes the shared one only when the returned list
-        /// of errors is empty.
+        /// of errors is empty, and is then loaded as at start, so a first configuration also sets
+        /// the database engine before anything reaches the database.
         /// </summary>
         public static List<string> SaveConfiguration(ClientConfiguration configuration)
         {
-            return ConfigurationService.Save(configuration, GetContext(), GetContext().MapPath(""));
+            List<string> errors = ConfigurationService.Save(configuration, GetContext(), GetContext().MapPath(""));
+            if (errors.Count == 0)
+                LoadConfiguration();
+            return errors;
         }
 
         public static long? SaveUltimoNumero(long ultimoNumero, long? puntoDeVentaId, long? tipoFacturaId)
