@@ -142,6 +142,15 @@ app.MapPost("/api/InstancesAPI/SaveInstancePOST2", async (HttpContext ctx) =>
             row[key] = id;
             rows.Add(row);
         }
+        // An invoiced order is processed into its ticket (number and total), which the POS reads
+        // back when it recovers the order and voids it with a credit note.
+        if (entity == "ORDEN_DE_VENTA" && row["ORDV_NRO_FACTURA"] != null && (row["Ticket"] as JsonArray)?.Count is null or 0)
+            row["Ticket"] = new JsonArray(new JsonObject
+            {
+                ["TIDO_GUID"] = Guid.NewGuid().ToString(),
+                ["TIDO_NRO_FACTURA"] = row["ORDV_NRO_FACTURA"].DeepClone(),
+                ["TIDO_TOTAL"] = row["ORDV_TOTAL"]?.DeepClone(),
+            });
         // Child instances (order lines, payments, ...) get their own ids, as the POS pairs them
         // with its local copies afterwards.
         long childId = rows.OfType<JsonObject>().SelectMany(Children).Select(c => Long(c["id"]) ?? 0).DefaultIfEmpty(0).Max();

@@ -190,6 +190,10 @@ public class SellTests : PosTest
 
         Assert.StartsWith("Comprobante recuperado", vm.ResultadoBusquedaComprobante);
         Assert.Equal(orden.ORDV_GUID, vm.SelectedOpenOrder.ORDV_GUID);
+
+        // Voiding the recovered invoice prints its credit note.
+        await vm.AnularOrdenSeleccionadaSafeAsync();
+        Assert.Contains(" 8 1\n", Printed());
     }
 
     [Fact]
