@@ -79,8 +79,7 @@ public partial class App : global::Avalonia.Application
             CalmeFen.Libs.Application.SetSettings(new CalmeFenAppSettings
             {
                 DbEngine = configuration.DbEngine,
-                // DatabaseManager puts the local database file in place of pos.db.
-                MetaConnectionString = "Data Source=pos.db",
+                MetaConnectionString = System.Configuration.ConfigurationManager.AppSettings["ConnectionString"],
             });
             DatabaseManager.ResetInstance();
             Log.wl("[App.Start] LocalFolder=" + localFolder + "; DatabasePath=" + DatabaseManager.Instance.GetDatabasePath(), 1, context, false);
