@@ -106,9 +106,13 @@ namespace CalmeFen.POS.Core.Services
                 var remotos = new HashSet<long>(((JArray)Descargar("CLIENTE_POS", "id", clientConfiguration, context)).Select(r => (long)r["id"]));
                 foreach (var local in RepCliente.GetInstances(context, null, null).Where(c => !remotos.Contains(c.id.Value)).ToList())
                 {
-                    rep.DeleteInstance(context, local);
+                    // The local row goes only once the central has the customer.
+                    var idLocal = local.id;
                     local.id = null;
-                    ClienteApiService.SaveLocalCustomer(ClienteApiService.CreateOrUpdateRemoteCustomer(local, clientConfiguration, context), context);
+                    var subido = ClienteApiService.CreateOrUpdateRemoteCustomer(local, clientConfiguration, context);
+                    local.id = idLocal;
+                    rep.DeleteInstance(context, local);
+                    ClienteApiService.SaveLocalCustomer(subido, context);
                 }
 
                 var desde = !force && anterior?.outcome == CustomerSyncState.OUTCOME_COMPLETED ? anterior.startedAt.AddSeconds(-1).ToString("yyyy-MM-dd HH:mm:ss") : null;
