@@ -200,8 +200,16 @@ namespace CalmeFen.POS.Core.Services
                 ["jsonRemovedFiles"] = "[]",
                 ["json"] = json
             };
-            var content = (string)ServerConnectionManager.CallAuthenticatedRPC("/api/InstancesAPI/SaveInstancePOST2", body, "POST", clientConfiguration, context).content;
-            return JSonUtils.DeserializeObject<SaveResultFull>(content);
+            // A call that fails comes back as an error of that order, and the others still go up.
+            try
+            {
+                var content = (string)ServerConnectionManager.CallAuthenticatedRPC("/api/InstancesAPI/SaveInstancePOST2", body, "POST", clientConfiguration, context).content;
+                return JSonUtils.DeserializeObject<SaveResultFull>(content);
+            }
+            catch (Exception ex)
+            {
+                return new SaveResultFull { error = ex.Message };
+            }
         }
 
         /// <summary>
