@@ -196,26 +196,7 @@ Public Class Form1
 
         CompruebaEstadoDeImpresoraOCancela("cancelando documentos anteriores", ofh)
 
-        ' A nonzero document number counts as True, so DatosCliente is sent only when a number was
-        ' given.
-        If (ticket.customerDocumentNumber) Then
-
-            Dim dom As String = ticket.customerAddress
-            ' The address passed to DatosCliente is never empty; a single space stands in.
-            If String.IsNullOrEmpty(ticket.customerAddress) Then
-                dom = " "
-            End If
-
-            CType(ofh, IFiscal).DatosCliente(
-                ticket.customerName,
-                ticket.customerDocumentNumber,
-                TipoDocumentoToTipoDocumentoHasar(ticket.customerDocumentType),
-                TipoResponsabilidadIVAToTipoResponsabilidadIVAHasar(ticket.customerTipoResponsabilidadIVA),
-                dom
-                )
-            CompruebaEstadoDeImpresoraOCancela("enviando datos del cliente", ofh)
-
-        End If
+        EnviarDatosCliente(ticket)
 
         Try
             ofh.AbrirComprobanteFiscal(tipoFactura)
@@ -300,6 +281,29 @@ Public Class Form1
 
     End Function
 
+    Private Sub EnviarDatosCliente(ByVal ticket As Ticket)
+        ' A nonzero document number counts as True, so DatosCliente is sent only when a number was
+        ' given.
+        If (ticket.customerDocumentNumber) Then
+
+            Dim dom As String = ticket.customerAddress
+            ' The address passed to DatosCliente is never empty; a single space stands in.
+            If String.IsNullOrEmpty(ticket.customerAddress) Then
+                dom = " "
+            End If
+
+            CType(ofh, IFiscal).DatosCliente(
+                ticket.customerName,
+                ticket.customerDocumentNumber,
+                TipoDocumentoToTipoDocumentoHasar(ticket.customerDocumentType),
+                TipoResponsabilidadIVAToTipoResponsabilidadIVAHasar(ticket.customerTipoResponsabilidadIVA),
+                dom
+                )
+            CompruebaEstadoDeImpresoraOCancela("enviando datos del cliente", ofh)
+
+        End If
+    End Sub
+
     ''' <summary>
     ''' Same flow as Emitir for a credit note, which this printer prints as a non-fiscal
     ''' homologated document (DNFH) referenced to ticket.comprobanteAsociado. Returns the
@@ -323,20 +327,7 @@ Public Class Form1
         ofh.TratarDeCancelarTodo()
         CompruebaEstadoDeImpresoraOCancela("cancelando documentos anteriores", ofh)
 
-        If (ticket.customerDocumentNumber) Then
-            Dim dom As String = ticket.customerAddress
-            If String.IsNullOrEmpty(ticket.customerAddress) Then
-                dom = " "
-            End If
-            CType(ofh, IFiscal).DatosCliente(
-                ticket.customerName,
-                ticket.customerDocumentNumber,
-                TipoDocumentoToTipoDocumentoHasar(ticket.customerDocumentType),
-                TipoResponsabilidadIVAToTipoResponsabilidadIVAHasar(ticket.customerTipoResponsabilidadIVA),
-                dom
-                )
-            CompruebaEstadoDeImpresoraOCancela("enviando datos del cliente", ofh)
-        End If
+        EnviarDatosCliente(ticket)
 
         Try
             ofh.DocumentoDeReferencia = ticket.comprobanteAsociado
