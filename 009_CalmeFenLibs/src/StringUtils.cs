@@ -24,5 +24,13 @@ namespace CalmeFen.Libs
         {
             return s == null ? null : new string(s.Where(char.IsDigit).ToArray());
         }
+
+        /// <summary>
+        /// The bytes of s in Latin-1 (one byte a character), the encoding other than UTF-8.
+        /// </summary>
+        public static byte[] ToByteArray(string s)
+        {
+            return System.Text.Encoding.GetEncoding("ISO-8859-1").GetBytes(s);
+        }
     }
 }
