@@ -197,6 +197,21 @@ public class SellTests : PosTest
     }
 
     [Fact]
+    public async Task OrderInvoicedHereIsVoidedWithItsCreditNoteAfterTheSync()
+    {
+        Sell("Galletitas");
+        PayCash();
+        var orden = vm.Orden;
+        await vm.FacturarSafeAsync();
+        SincronizeManager.Sincronize(new NoProgress(), login.ClientConfiguration, login.Context);
+
+        vm.OpenOrdersPopup();
+        vm.SelectedOpenOrder = vm.OpenOrders.Single(o => o.ORDV_GUID == orden.ORDV_GUID);
+        await vm.AnularOrdenSeleccionadaSafeAsync();
+        Assert.Contains(" 8 1\n", Printed());
+    }
+
+    [Fact]
     public void BarcodeWithAnEmbeddedQuantityAddsTheLine()
     {
         // Thirteen characters of article code, then the quantity as 2 integer and 3 decimal digits.

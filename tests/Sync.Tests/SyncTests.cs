@@ -123,6 +123,15 @@ namespace Sync.Tests
         }
 
         [Fact]
+        public void WithoutATokenEachTableReportsItsOwnErrorAndTheOthersAreStillTried()
+        {
+            ServerConnectionManager.SetToken(null);
+            var errors = SincronizeManager.Sincronize(null, f.Conf, f.Context).errors;
+            Assert.StartsWith("PUNTO_VENTA: 401", errors.First(e => e.StartsWith("PUNTO_VENTA")));
+            Assert.StartsWith("VENDEDORES_HABITUALE: 401", errors.Last());
+        }
+
+        [Fact]
         public void CustomerIsCreatedRemotelyAndLocallyAndAnOfflineOneIsUploadedByTheSync()
         {
             var nuevo = ClienteApiService.CreateOrUpdateRemoteCustomer(new ClienteModel { CLIE_NOMBRE = "Lucía Gómez", CLIE_CUIT = "27-28033514-2" }, f.Conf, f.Context);

@@ -155,6 +155,7 @@ public partial class LoginViewModel : ViewModelBase
             {
                 return "No puede realizarse la sincronización por falta de permisos. Verifique que el usuario tenga el perfil POS";
             }
+            Task.Run(() => ArticleImageService.SweepFotoIds(clientConfiguration, context));
         }
 
         Inform("Depurando órdenes de ayer...");

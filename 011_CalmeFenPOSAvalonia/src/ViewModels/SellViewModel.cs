@@ -767,15 +767,16 @@ public partial class SellViewModel : ViewModelBase
         {
             try
             {
-                SincronizeManager.Sincronize(progress, clientConfiguration, context);
+                var errores = SincronizeManager.Sincronize(progress, clientConfiguration, context).errors;
                 // Collections bound to the UI are refreshed through the dispatcher, because the
                 // sync itself runs on a pool thread.
                 Dispatcher.UIThread.Post(() =>
                 {
                     RefrescarVendedoresYClientes();
                     Payment.RefreshTiposDeCobro();
-                    this.StatusMessage = "Sincronización completa.";
+                    this.StatusMessage = errores.Count == 0 ? "Sincronización completa." : "Error al sincronizar:" + Environment.NewLine + string.Join(Environment.NewLine, errores);
                 });
+                ArticleImageService.SweepFotoIds(clientConfiguration, context);
             }
             catch (Exception ex)
             {

@@ -8,6 +8,7 @@ using CalmeFen.Libs;
 using CalmeFen.POS.Business.Helpers;
 using CalmeFen.POS.Business.Models;
 using CalmeFen.POS.Core.Model;
+using CalmeFen.POS.Helpers;
 using CalmeFen.POS.Model;
 using CalmeFen.POS.Repository;
 
@@ -53,7 +54,7 @@ namespace CalmeFen.POS.Core.Services
             SubirOrdenes(synchParams, clientConfiguration, context, sincronizador, result.errors);
             SincronizarClientes(progress, clientConfiguration, context, forceSyncronize != null && forceSyncronize.Contains("CLIENTE_POS"), result.errors);
 
-            DescargarTablas(Entidades(context).ToList(), progress, clientConfiguration, context, sincronizador, result.errors);
+            DescargarTablas(Entidades(context).ToList(), progress, clientConfiguration, context, result.errors);
             progress?.InformProgress("Sincronización completa", 100);
             return result;
         }
@@ -61,7 +62,7 @@ namespace CalmeFen.POS.Core.Services
         public static void SincronizarProductos(IProgress progress, ClientConfiguration clientConfiguration, IContext context)
         {
             var errors = new List<string>();
-            DescargarTablas(Entidades(context).Where(e => e.entityName == "MATERIAL" || e.entityName == "STOCK").ToList(), progress, clientConfiguration, context, new Sincronizador(context), errors);
+            DescargarTablas(Entidades(context).Where(e => e.entityName == "MATERIAL" || e.entityName == "STOCK").ToList(), progress, clientConfiguration, context, errors);
             if (errors.Count > 0)
                 throw new Exception(string.Join(Environment.NewLine, errors));
         }
@@ -69,7 +70,7 @@ namespace CalmeFen.POS.Core.Services
         /// <summary>
         /// Each table is replaced by what the central holds; an error leaves that table as it was.
         /// </summary>
-        private static void DescargarTablas(List<EntitySyncDefinition> entidades, IProgress progress, ClientConfiguration clientConfiguration, IContext context, Sincronizador sincronizador, List<string> errors)
+        private static void DescargarTablas(List<EntitySyncDefinition> entidades, IProgress progress, ClientConfiguration clientConfiguration, IContext context, List<string> errors)
         {
             for (int i = 0; i < entidades.Count; i++)
             {
@@ -84,7 +85,7 @@ namespace CalmeFen.POS.Core.Services
                 catch (Exception ex)
                 {
                     Log.wl("[SincronizeManager] " + e.entityName, ex, context);
-                    sincronizador.ProcesarError(new SaveResultFull { error = ex.Message }, e.entityName, e.rep.GetEmptyInstance(), errors, e.entityName, "Error");
+                    errors.Add(e.entityName + ": " + ex.Message);
                 }
             }
         }
@@ -177,13 +178,14 @@ namespace CalmeFen.POS.Core.Services
                 actual.remoteId = def.remoteId;
                 if (!def.modificadaDuranteLaSincronizacion && res.parameter != null)
                 {
+                    // The central's copy (its tickets, remote ids) merged into the local order, kept under the local identity.
                     var remota = JSonUtils.DeserializeObject<OrdenVenta>(res.parameter);
-                    foreach (var d in actual.Detalle)
-                        d.remoteId = OrdenSincronizacionEstados.BuscarRemoteIdDeDetalle(d, remota.Detalle) ?? d.remoteId;
-                    foreach (var t in actual.TicketDeOv ?? new List<TicketDeOv>())
-                        t.remoteId = OrdenSincronizacionEstados.BuscarRemoteIdDeTicket(t, remota.TicketDeOv) ?? t.remoteId;
-                    foreach (var d in actual.Devoluciones ?? new List<Devolucion>())
-                        d.remoteId = OrdenSincronizacionEstados.BuscarRemoteIdDeDevolucion(d, remota.Devoluciones) ?? d.remoteId;
+                    remota.remoteId = def.remoteId;
+                    var fusionada = HelperOrden.MergeOrden(actual, remota);
+                    fusionada.id = actual.id;
+                    fusionada.keep = actual.keep;
+                    fusionada.draft = actual.draft;
+                    actual = fusionada;
                 }
                 actual.sincronized = !def.modificadaDuranteLaSincronizacion;
                 rep.SaveInstance(actual, context);
