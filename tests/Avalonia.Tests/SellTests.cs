@@ -110,6 +110,20 @@ public class SellTests : PosTest
     }
 
     [Fact]
+    public async Task GenericArticleIsPrintedWithItsAdditionalText()
+    {
+        Sell("genérico");
+        // As the detail grid's "Texto adicional" column sets it.
+        vm.Detail.Rows[0].DEDO_TEXTO_ADICIONAL = "Funda a medida";
+        PayCash();
+
+        await vm.FacturarSafeAsync();
+
+        Assert.Equal("Comprobante 1 emitido.", vm.StatusMessage);
+        Assert.Contains("Funda a medida", Printed());
+    }
+
+    [Fact]
     public async Task CardPaymentInInstalmentsGetsItsSurcharge()
     {
         Sell("Galletitas");

@@ -1,5 +1,7 @@
+using System;
 using System.Collections.ObjectModel;
 using System.Linq;
+using Avalonia.Data.Converters;
 using CommunityToolkit.Mvvm.ComponentModel;
 using CalmeFen.Interfaces;
 using CalmeFen.POS.Helpers;
@@ -212,4 +214,17 @@ public partial class PaymentViewModel : ViewModelBase
     {
         Cobros.Remove(cobro);
     }
+}
+
+/// <summary>
+/// Hands an emptied amount box on as no amount (null), which the binding can't convert to a
+/// decimal? by itself; other text goes on to the binding's own conversion.
+/// </summary>
+public sealed class EmptyAsNullConverter : IValueConverter
+{
+    public static readonly EmptyAsNullConverter Instance = new EmptyAsNullConverter();
+
+    public object Convert(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture) => value;
+
+    public object ConvertBack(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture) => value as string == "" ? null : value;
 }
