@@ -163,6 +163,24 @@ public class SellTests : PosTest
     }
 
     [Fact]
+    public void ReturnPaymentCarriesTheReturnsPerception()
+    {
+        vm.SelectedCustomer = vm.Customers.Single(c => c.CLIE_NOMBRE == "Juan Pérez");
+        foreach (var (text, devolucion) in new[] { ("Galletitas", true), ("Yerba", false) })
+        {
+            vm.AgregarADevolucion = devolucion;
+            vm.OpenArticleSearch();
+            vm.SearchArticles(text);
+            vm.AddArticle(vm.ArticleResults.First().Material);
+        }
+
+        // BA 1.5% on the return's net of 1000.
+        Assert.Equal(15m, vm.PercepcionesDevolucion);
+        Assert.Equal(1225m, vm.Orden.Cobros.Single().Subtotal);
+        Assert.Equal(4900m - 1225m, vm.PendienteDePago);
+    }
+
+    [Fact]
     public async Task OpenOrderIsResumedAndAnInvoicedOneVoided()
     {
         Sell("Yerba");

@@ -167,6 +167,8 @@ namespace CalmeFen.POS.Helpers
                 // Overwrites the amount set in CrearOModificoCobroDevolucion, so the payment
                 // carries the row total plus its perception share.
                 d.cobro.COBR_TARJETA = (d.Total.Value + additionAlCobro);
+                d.cobro.NotifyPropertyChanged(nameof(Cobro.Subtotal));
+                d.cobro.NotifyPropertyChanged(nameof(Cobro.TOTAL_A_PAGAR));
             }
         }
     }

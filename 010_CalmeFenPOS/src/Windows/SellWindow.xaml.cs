@@ -101,7 +101,7 @@ namespace CalmeFen.POS.Windows
 
         /// <summary>
         /// Copies customer, delivery data, seller and invoice type into the order, recalculates its
-        /// perceptions and shows the totals.
+        /// perceptions, refreshes the return payments with them and shows the totals.
         /// </summary>
         private void ActualizarOrden()
         {
@@ -114,13 +114,6 @@ namespace CalmeFen.POS.Windows
             orden.TIFA_ID_TIFA = tipo?.id;
             orden.TIFA_NOMBRE = tipo?.TIFA_NOMBRE;
             HelperOrden.CalculatePercepciones(orden, Context);
-
-            lblTotales.Text = $"Total: {orden.Total:N2}   Pagado: {orden.ORDV_TOTAL_CANCELADO:N2}   Pendiente: {orden.pendienteDePago:N2}";
-            numImporte.Value = orden.pendienteDePago > 0 ? (double?)orden.pendienteDePago : null;
-        }
-
-        private void ActualizarDevoluciones()
-        {
             try
             {
                 HelperDevolucion.ActualizarCobrosDeDevolucion(orden, sucursalId, Context);
@@ -129,6 +122,13 @@ namespace CalmeFen.POS.Windows
             {
                 ShowError(ex);
             }
+
+            lblTotales.Text = $"Total: {orden.Total:N2}   Pagado: {orden.ORDV_TOTAL_CANCELADO:N2}   Pendiente: {orden.pendienteDePago:N2}";
+            numImporte.Value = orden.pendienteDePago > 0 ? (double?)orden.pendienteDePago : null;
+        }
+
+        private void ActualizarDevoluciones()
+        {
             ActualizarOrden();
         }
 

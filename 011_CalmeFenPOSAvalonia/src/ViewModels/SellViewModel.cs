@@ -505,6 +505,7 @@ public partial class SellViewModel : ViewModelBase
         Orden.TIFA_ID_TIFA = SelectedTipoDeComprobante?.id;
         Orden.TIFA_NOMBRE = SelectedTipoDeComprobante?.TIFA_NOMBRE;
         HelperOrden.CalculatePercepciones(Orden, context);
+        AplicarCobrosDeDevolucion();
         UpdateTotals();
     }
 
