@@ -60,6 +60,14 @@ public abstract class PosTest : IAsyncLifetime, IDisposable
     protected void Sell(params string[] articles)
     {
         vm.SelectedCustomer = vm.Customers.Single(c => c.CLIE_NOMBRE == "María González");
+        Add(articles);
+    }
+
+    /// <summary>
+    /// Adds the articles the search finds first for each text, for the customer already chosen.
+    /// </summary>
+    protected void Add(params string[] articles)
+    {
         foreach (var text in articles)
         {
             vm.OpenArticleSearch();
@@ -166,13 +174,10 @@ public class SellTests : PosTest
     public void ReturnPaymentCarriesTheReturnsPerception()
     {
         vm.SelectedCustomer = vm.Customers.Single(c => c.CLIE_NOMBRE == "Juan Pérez");
-        foreach (var (text, devolucion) in new[] { ("Galletitas", true), ("Yerba", false) })
-        {
-            vm.AgregarADevolucion = devolucion;
-            vm.OpenArticleSearch();
-            vm.SearchArticles(text);
-            vm.AddArticle(vm.ArticleResults.First().Material);
-        }
+        vm.AgregarADevolucion = true;
+        Add("Galletitas");
+        vm.AgregarADevolucion = false;
+        Add("Yerba");
 
         // BA 1.5% on the return's net of 1000.
         Assert.Equal(15m, vm.PercepcionesDevolucion);

@@ -127,11 +127,6 @@ namespace CalmeFen.POS.Windows
             numImporte.Value = orden.pendienteDePago > 0 ? (double?)orden.pendienteDePago : null;
         }
 
-        private void ActualizarDevoluciones()
-        {
-            ActualizarOrden();
-        }
-
         private void Seleccion_Changed(object sender, SelectionChangedEventArgs e)
         {
             if (orden != null)
@@ -175,7 +170,7 @@ namespace CalmeFen.POS.Windows
             var dev = HelperDevolucion.CreateDevolucion(m, new Devolucion(), RepUbicacionPorSucursal.GetAllUbicacionStockInSucursal(sucursalId, Context));
             HelperDevolucion.RecalcularPercepcion(dev, "cant");
             orden.Devoluciones.Add(dev);
-            ActualizarDevoluciones();
+            ActualizarOrden();
         }
 
         private void grdDetalle_CellEditEnded(object sender, GridViewCellEditEndedEventArgs e)
@@ -187,7 +182,7 @@ namespace CalmeFen.POS.Windows
         private void grdDevoluciones_CellEditEnded(object sender, GridViewCellEditEndedEventArgs e)
         {
             HelperDevolucion.RecalcularPercepcion((Devolucion)e.Cell.ParentRow.Item, "cant");
-            ActualizarDevoluciones();
+            ActualizarOrden();
         }
 
         /// <summary>
@@ -210,7 +205,7 @@ namespace CalmeFen.POS.Windows
             }
             if (item is Cobro cobro)
                 orden.Cobros.Remove(cobro);
-            ActualizarDevoluciones();
+            ActualizarOrden();
         }
 
         #endregion
