@@ -186,6 +186,28 @@ public class SellTests : PosTest
     }
 
     [Fact]
+    public async Task ResumedOrdersReturnPaymentFollowsTheCustomerAndGoesWithTheReturn()
+    {
+        vm.SelectedCustomer = vm.Customers.Single(c => c.CLIE_NOMBRE == "Juan Pérez");
+        vm.AgregarADevolucion = true;
+        Add("Galletitas");
+        vm.AgregarADevolucion = false;
+        Add("Yerba");
+        var enviada = vm.Orden;
+        await vm.EnviarACajaSafeAsync();
+
+        vm.OpenOrdersPopup();
+        vm.LoadOrder(vm.OpenOrders.Single(o => o.ORDV_GUID == enviada.ORDV_GUID));
+        Assert.Contains(vm.SelectedCustomer, vm.Customers);
+        vm.SelectedCustomer = vm.Customers.Single(c => c.CLIE_NOMBRE == "María González");
+        Assert.Equal(1210m, vm.Orden.Cobros.Single().Subtotal);
+
+        vm.Devoluciones.RemoveRow(vm.Devoluciones.Rows.Single());
+        Assert.Empty(vm.Orden.Cobros);
+        Assert.Equal(vm.TotalAPagar, vm.PendienteDePago);
+    }
+
+    [Fact]
     public async Task OpenOrderIsResumedAndAnInvoicedOneVoided()
     {
         Sell("Yerba");

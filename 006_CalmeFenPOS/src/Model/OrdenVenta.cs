@@ -47,6 +47,17 @@ namespace CalmeFen.POS.Model
             }
         }
 
+        // Each return's cobro is written to the JSON beside Cobros, so it is read back as a copy;
+        // it is pointed back at the order's own payment with the same GUID.
+        [System.Runtime.Serialization.OnDeserialized]
+        private void OnDeserialized(System.Runtime.Serialization.StreamingContext context)
+        {
+            foreach (var d in Devoluciones.Where(d => d.cobro != null))
+            {
+                d.cobro = Cobros.FirstOrDefault(c => c.COBR_GUID == d.cobro.COBR_GUID) ?? d.cobro;
+            }
+        }
+
         public string ORDV_GUID { get; set; }
 		public int ORDV_NRO_ORDEN { get; set; }
 

@@ -708,12 +708,14 @@ public partial class SellViewModel : ViewModelBase
             customer = this.Customers.FirstOrDefault(c => c.CLIE_NOMBRE == m.ORDV_CLIE_NOMBRE)
                 ?? HelperCustomerOrder.GetCustomerFromOV(m);
         }
-        // The customer is added to the list only if no entry has the same id and name, so the
-        // combo can show it without duplicating it.
-        if (customer != null && !this.Customers.Any(c => c.id == customer.id && c.CLIE_NOMBRE == customer.CLIE_NOMBRE))
+        // The customer is added to the list only if no entry has the same id and name; if one has,
+        // that entry is selected, so the combo can show it without duplicating it.
+        var listed = customer == null ? null : this.Customers.FirstOrDefault(c => c.id == customer.id && c.CLIE_NOMBRE == customer.CLIE_NOMBRE);
+        if (customer != null && listed == null)
         {
             this.Customers.Add(customer);
         }
+        customer = listed ?? customer;
         // Setting the customer runs UpdateOrderObject, which writes the current selections into the
         // order, so the order's own invoice type and seller are read first.
         var tipoDeFacturaId = m.TIFA_ID_TIFA;
