@@ -173,11 +173,7 @@ public class SellTests : PosTest
     [Fact]
     public void ReturnPaymentCarriesTheReturnsPerception()
     {
-        vm.SelectedCustomer = vm.Customers.Single(c => c.CLIE_NOMBRE == "Juan Pérez");
-        vm.AgregarADevolucion = true;
-        Add("Galletitas");
-        vm.AgregarADevolucion = false;
-        Add("Yerba");
+        ReturnGalletitasAndSellYerbaToJuanPerez();
 
         // BA 1.5% on the return's net of 1000.
         Assert.Equal(15m, vm.PercepcionesDevolucion);
@@ -188,11 +184,7 @@ public class SellTests : PosTest
     [Fact]
     public async Task ResumedOrdersReturnPaymentFollowsTheCustomerAndGoesWithTheReturn()
     {
-        vm.SelectedCustomer = vm.Customers.Single(c => c.CLIE_NOMBRE == "Juan Pérez");
-        vm.AgregarADevolucion = true;
-        Add("Galletitas");
-        vm.AgregarADevolucion = false;
-        Add("Yerba");
+        ReturnGalletitasAndSellYerbaToJuanPerez();
         var enviada = vm.Orden;
         await vm.EnviarACajaSafeAsync();
 
@@ -290,6 +282,18 @@ public class SellTests : PosTest
 
         Assert.Equal("No existen cobros y no está habilitada la opción de Cta Cte", vm.StatusMessage);
         Assert.Empty(new RepOrden(login.Context, login.ClientConfiguration).GetOpenOrders());
+    }
+
+    /// <summary>
+    /// Juan Pérez (BA 1.5%) returns Galletitas (1210) and buys Yerba (4840).
+    /// </summary>
+    private void ReturnGalletitasAndSellYerbaToJuanPerez()
+    {
+        vm.SelectedCustomer = vm.Customers.Single(c => c.CLIE_NOMBRE == "Juan Pérez");
+        vm.AgregarADevolucion = true;
+        Add("Galletitas");
+        vm.AgregarADevolucion = false;
+        Add("Yerba");
     }
 
     private sealed class NoProgress : DriversPOSCommon.IProgress
