@@ -130,7 +130,7 @@ namespace CalmeFen.POS.Business.Helpers
                         // Reads the column named after the count, e.g. DETA_3 for 3 instalments; a
                         // count with no such property makes p null.
                         var p = dyr.GetType().GetProperty($"DETA_{cobro.COBR_CUOTAS}");
-                        var value = (decimal?)p.GetValue(dyr, null);
+                        var value = (decimal?)p?.GetValue(dyr, null);
                         cobro.RECARGO_DESCUENTO = HelperCobro.TextoDescuentoRecargo(value);
                     }
                 }
