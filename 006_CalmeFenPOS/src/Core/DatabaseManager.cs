@@ -57,8 +57,17 @@ namespace CalmeFen.POS.Core
             
             // Set before GetConnectionString runs, so static helpers such as AddaptToDbEngine
             // already see this engine during construction.
+            var previousInstance = _instance;
             _instance = this; // los llamados a Instance devuelven _instance, el objeto en construcción
-            _connectionString = GetConnectionString();
+            try
+            {
+                _connectionString = GetConnectionString();
+            }
+            catch
+            {
+                _instance = previousInstance;
+                throw;
+            }
             
         }
 
@@ -414,8 +423,8 @@ namespace CalmeFen.POS.Core
 
         /// <summary>
         /// Limits below 1 become 1, e.g. 0 gives TOP (1) or LIMIT 1. SQL Server only accepts
-        /// statements starting with SELECT, and TOP goes after the first SELECT, so "SELECT
-        /// DISTINCT" gets TOP placed before DISTINCT.
+        /// statements starting with SELECT, and TOP goes after the first SELECT, or after DISTINCT
+        /// when the query starts with "SELECT DISTINCT".
         /// </summary>
         public static string ApplyLimit(string sql, int limit, DbEngine dbEngine)
         {
@@ -426,8 +435,14 @@ namespace CalmeFen.POS.Core
                 {
                     throw new ArgumentException("Sólo se puede aplicar un límite a una consulta SELECT.", nameof(sql));
                 }
-                var index = sql.IndexOf("SELECT ", StringComparison.OrdinalIgnoreCase);
-                return sql.Insert(index + "SELECT ".Length, "TOP (" + safeLimit.ToString() + ") ");
+                var index = sql.IndexOf("SELECT ", StringComparison.OrdinalIgnoreCase) + "SELECT ".Length;
+                var afterSelect = sql.Substring(index);
+                var trimmedAfterSelect = afterSelect.TrimStart();
+                if (trimmedAfterSelect.StartsWith("DISTINCT ", StringComparison.OrdinalIgnoreCase))
+                {
+                    index += afterSelect.Length - trimmedAfterSelect.Length + "DISTINCT ".Length;
+                }
+                return sql.Insert(index, "TOP (" + safeLimit.ToString() + ") ");
             }
             // Appended at the end, so the query must not already end with a LIMIT or a trailing
             // semicolon.
