@@ -318,6 +318,7 @@ namespace CalmeFen.POS.Core.Logging
         private readonly int _callerLineNumber;
         private readonly string _parentOperationId;
         private readonly int _operationLevel;
+        private bool _ended;
 
         /// <summary>
         /// Identificador único de la operación.
@@ -512,11 +513,15 @@ namespace CalmeFen.POS.Core.Logging
         }
 
         /// <summary>
-        /// No guard exists: calling MarkAsFailed and then disposing in a using block writes two end
-        /// entries, the second with success true.
+        /// Only the first call writes an end entry: calling MarkAsFailed and then disposing in a
+        /// using block keeps the failed result.
         /// </summary>
         private void LogEnd(bool success)
         {
+            if (_ended)
+                return;
+            _ended = true;
+
             _stopwatch.Stop();
 
             var endProperties = new Dictionary<string, object>(_properties)
@@ -580,8 +585,8 @@ namespace CalmeFen.POS.Core.Logging
         /// </summary>
         public void Dispose()
         {
-            // Dispose always reports success; a failed operation has to call MarkAsFailed to
-            // record success false.
+            // Dispose reports success unless the operation already ended; a failed operation has
+            // to call MarkAsFailed to record success false.
             LogEnd(true);
         }
 
