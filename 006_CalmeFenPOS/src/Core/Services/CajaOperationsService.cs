@@ -46,13 +46,19 @@ namespace CalmeFen.POS.Core.Services
             cierreDeCaja.CIDC_FECHA_HORA = DateTime.Now;
 
             // Throws if there is no default cash register id.
-            cierreDeCaja.CAJA_ID_CAJA = (long)HelperCobro.GetCajaIdDefault(clientConfiguration);
+            cierreDeCaja.CAJA_ID_CAJA = caja != null ? (long)caja.id : (long)HelperCobro.GetCajaIdDefault(clientConfiguration);
             cierreDeCaja.CIDC_LOGIN = context.login;
             cierreDeCaja.CIDC_CERRADA = false;
             cierreDeCaja.CIDC_TIPO_DE_ACCION = "Abrir Caja";
 
             var cierreDeCajaRep = new RepCierreDeCaja();
             cierreDeCajaRep.SaveInstance(cierreDeCaja, context, false);
+
+            if (caja != null)
+            {
+                caja.CAJA_CERRADA = false;
+                RepCaja.SaveInstance(caja, context, false);
+            }
         }
 
         public static Caja GetCajaActual(IContext context, ClientConfiguration clientConfiguration)
@@ -161,9 +167,8 @@ namespace CalmeFen.POS.Core.Services
                     {
                         if (cobro.remoteId == null)
                         {
-                            // Marked as saved before SaveInstance runs; if the save throws, this
-                            // cobro is not retried.
-                            cobro.Saved = true;
+                            // Marked as saved only after SaveInstance succeeds, so a failed save
+                            // is retried.
 
                             var rmc = new RegistroMovimientoCaja
                             {
@@ -179,6 +184,7 @@ namespace CalmeFen.POS.Core.Services
 
                             var rmcRep = new RepRegistroMovimientoCaja();
                             rmcRep.SaveInstance(rmc, context, false);
+                            cobro.Saved = true;
                         }
                     }
                 }
