@@ -121,7 +121,15 @@ namespace CalmeFen.POS.Helpers
         /// <param name="orden"></param>
         public static void ActualizarCobrosDeDevolucion(OrdenVenta orden, long sucursalId, IContext context)
         {
-            // Rows with a null or zero total get no payment and no share of the perception taxes.
+            // Rows with a null or zero total get no new payment and no share of the perception
+            // taxes; a payment they already have is set to zero.
+            foreach (Devolucion sinImporte in orden.Devoluciones.Where(d => d.cobro != null && (!d.Total.HasValue || d.Total.Value == 0m)))
+            {
+                sinImporte.cobro.COBR_TARJETA = 0m;
+                sinImporte.cobro.NotifyPropertyChanged(nameof(Cobro.Subtotal));
+                sinImporte.cobro.NotifyPropertyChanged(nameof(Cobro.TOTAL_A_PAGAR));
+            }
+
             List<Devolucion> devoluciones = orden.Devoluciones
                         .Where(d => d.Total.HasValue && d.Total.Value != 0m).ToList();
 
