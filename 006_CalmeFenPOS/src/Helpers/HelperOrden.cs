@@ -465,12 +465,14 @@ namespace CalmeFen.POS.Helpers
             bool done;
 
             // DoSave is tried once and then retried up to 60 more times, one second apart; after
-            // that the order is left unsaved with no error raised.
+            // that an exception is raised.
             while (!(done = DoSave(orden, context, repOrden)) && attempt < 60)
             {
                 System.Threading.Thread.Sleep(1000);
                 attempt++;
             }
+            if (!done)
+                throw new Exception("No se pudo guardar la orden.");
         }
 
         private static bool DoSave(OrdenVenta orden, IContext context, RepOrden rep)
@@ -480,8 +482,9 @@ namespace CalmeFen.POS.Helpers
                 rep.SaveInstance(orden, context, false);
                 return true;
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                Log.wl("Error al guardar la orden: " + ex, context: context);
                 return false;
             }
         }
