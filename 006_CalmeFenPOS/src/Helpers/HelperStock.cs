@@ -97,7 +97,7 @@ namespace CalmeFen.POS.Helpers
                     else
                     { //Si la cantidad que quiero descontar es mayor que el stock
                         //Aquí descuento toda la cantidad en Stock
-                        cantidad -= Stocks[n].STOC_CANTIDAD.Value;
+                        cantidad -= Stocks[n].STOC_CANTIDAD.GetValueOrDefault();
                         //y coloco en 0 el stock instancia
                         Stocks[n].STOC_CANTIDAD = 0;
                         CalmeFen.Libs.Log.wl("[sell.DiscountStock]" + "entro al else." + "articulo: " + d.MATE_ID_MATE.ToString() + ", cantidad: " + Stocks[n].STOC_CANTIDAD.ToString()+ "ubicacion"+ d.CEDI_ID_CEDI.ToString(), 0, context, false);
