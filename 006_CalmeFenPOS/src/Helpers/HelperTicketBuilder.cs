@@ -226,7 +226,7 @@ namespace CalmeFen.POS.Helpers
                 t.sellerCode = orden.CodigoVendedor;
                 foreach (var detalle in orden.Detalle)
                 {
-                    t.items.Add(new TicketItem { title = detalle.MATE_NOMBRE, quantity = detalle.Cantidad.Value, total = detalle.totalSinImpuestosInternos * relacion * relacionDePago, alicIVA = detalle.porcentajeIva.Value });
+                    t.items.Add(new TicketItem { title = detalle.MATE_NOMBRE, quantity = detalle.Cantidad.Value, total = detalle.totalSinImpuestosInternos * relacion * relacionDePago, alicIVA = detalle.porcentajeIva ?? 21 });
                 }
 
                 t.perceptions = BuildPerceptions(orden.Percepciones, relacionDePago);
