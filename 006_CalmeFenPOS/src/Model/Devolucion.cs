@@ -78,7 +78,7 @@ namespace CalmeFen.POS.Model
         /// </summary>
         public override bool Equals(object obj)
         {
-            if(obj.GetType() != typeof(Devolucion))
+            if(obj == null || obj.GetType() != typeof(Devolucion))
             {
                 return false;
             }
