@@ -424,7 +424,7 @@ namespace CalmeFen.POS.Model
 		/// Equality and hash use only DEDO_GUID. Two lines with the same GUID are equal whatever
 		/// their values. The GUID must not change while a line sits in a hashed collection.
 		/// </summary>
-		public override bool Equals(object obj) => this.DEDO_GUID.Equals(((OrdenVentaDetalle)obj).DEDO_GUID);
+		public override bool Equals(object obj) => obj is OrdenVentaDetalle other && this.DEDO_GUID.Equals(other.DEDO_GUID);
 
 		public override int GetHashCode() => this.DEDO_GUID.GetHashCode();
 
