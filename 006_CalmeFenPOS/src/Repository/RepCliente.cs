@@ -109,6 +109,9 @@ namespace CalmeFen.POS.Repository
             pCliente.id = YUtils.UnboxFromDbInt64(dr["CLIE_ID"]);
             pCliente.CLIE_CUIT = YUtils.UnboxFromDbString(dr["CLIE_CUIT"]);
             pCliente.CLIE_CP = YUtils.UnboxFromDbString(dr["CLIE_CP"]);
+            pCliente.PAIS_ID_PAIS = YUtils.UnboxFromDbInt64(dr["PAIS_ID_PAIS"]);
+            pCliente.PROV_ID_PROV = YUtils.UnboxFromDbInt64(dr["PROV_ID_PROV"]);
+            pCliente.CLIE_LOCALIDAD = YUtils.UnboxFromDbString(dr["CLIE_LOCALIDAD"]);
 
             pCliente.CLIE_DOMICILIO = YUtils.UnboxFromDbString(dr["CLIE_DOMICILIO"]);
             pCliente.CLIE_TE1 = YUtils.UnboxFromDbString(dr["CLIE_TE1"]);
