@@ -288,7 +288,7 @@ namespace CalmeFen.POS.Repository
         /// before today. INGRESOS sums today's positive amounts. EGRESOS sums today's negative
         /// amounts except withdrawals. RETIROS sums today's negative amounts whose COBR_ARTICULOS
         /// is 'Retiro'. For example, 100 from yesterday plus +30, -10 and a -20 'Retiro' today give
-        /// 100, 30, -10 and -20. Rows with a null REMC_ANULADO are not counted here, unlike in
+        /// 100, 30, -10 and -20. Rows with a null REMC_ANULADO are counted as not voided, as in
         /// GetTotalByPaymentMethod. Uses the field context, not a parameter.
         /// </summary>
         public IEnumerable<ResumenMetodoPago> GetResumenPorMediosDePago()
@@ -300,7 +300,7 @@ namespace CalmeFen.POS.Repository
              , IFNULL(SUM(CASE WHEN COBR_FECHA >= DATE() AND COBR_TOTAL_A_PAGAR < 0 AND COBR_ARTICULOS='Retiro' THEN COBR_TOTAL_A_PAGAR ELSE 0 END),0) AS RETIROS
              , SUM(COBR_TOTAL_A_PAGAR) AS SALDOACTUAL
              FROM ENT_REGISTRO_MOVIMIENTO_CAJA
-             WHERE REMC_ANULADO = 0
+             WHERE (REMC_ANULADO IS NULL OR REMC_ANULADO = 0)
              AND COBR_FORMA_DE_PAGO<> 'Devolución'
              GROUP BY COBR_FORMA_DE_PAGO");
             return DatabaseAccess.GetDataTable(sql, DatabaseManager.Instance.ConnectionString, context).AsEnumerable().Select(dr =>
