@@ -329,7 +329,7 @@ namespace CalmeFen.Interfaces
         /// </summary>
         private static Dictionary<EnumIdTipoDato, DataType> s_todos = GetAll();
         /// <summary>
-        /// This cache is shared across threads and is written without a lock.
+        /// This cache is shared across threads and is read and written under a lock on itself.
         /// </summary>
         private static Dictionary<Type, DataType> m_typeToSystemType = new Dictionary<Type, DataType>();
         private EnumIdTipoDato m_id;
@@ -595,6 +595,7 @@ namespace CalmeFen.Interfaces
             DataType r = null;
             // Both hits and misses are cached. A type that matches nothing is stored as null and
             // still throws on every later call.
+            lock (m_typeToSystemType)
             if (m_typeToSystemType.TryGetValue(type, out r) == false)
             {
                 // These checks come before the generic search because several catalogue entries
