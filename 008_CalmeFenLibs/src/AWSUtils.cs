@@ -33,9 +33,10 @@ namespace CalmeFen.Libs
             }
             catch (AmazonS3Exception e)
             {
-                // Upload failures of type AmazonS3Exception are only logged, not rethrown; the
-                // caller gets no signal that the upload failed.
+                // Upload failures of type AmazonS3Exception are logged and then rethrown to the
+                // caller.
                 Log.wl("[AWSUtils.UpLoadfileInBucket]" + e.Message, e.InnerException, context, 0);
+                throw;
             }
         }
 
@@ -73,6 +74,7 @@ namespace CalmeFen.Libs
             catch (AmazonS3Exception e)
             {
                 Log.wl("[AWSUtils.UploadFileToAWSFromString]" + e.Message, e.InnerException, context, 0);
+                throw;
 
             }
         }
