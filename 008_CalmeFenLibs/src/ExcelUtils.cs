@@ -262,9 +262,9 @@ namespace CalmeFen.Libs
                 }
                 foreach (string strField in defaults.Keys)
                 {
-                    // Adds a default column when that field is not among the known columns or not
-                    // in the sheet; a known field already in the sheet keeps its column.
-                    if ((columns.Where(c => c.field == strField).Count() == 0) || (oDataTable.Columns.IndexOf(strField) == -1))
+                    // Adds a default column when that field is not in the sheet; a field already
+                    // in the sheet keeps its column.
+                    if (oDataTable.Columns.IndexOf(strField) == -1)
                     {
                         oDataTable.Columns.Add(new DataColumn(strField, defaults[strField].GetType()));
                     }
