@@ -151,9 +151,9 @@ namespace CalmeFen.Libs
 
             catch (MailException ex)
             {
-                // Appends the first recipient to the message; the class of the exception caught
+                // Appends the first recipient, if any, to the message; the class of the exception caught
                 // here depends on the imported MailException type.
-                throw new MailException(ex.Message + " To [0]: " + m_oMailMessage.To[0].Address + "<" + m_oMailMessage.To[0].DisplayName + ">");
+                throw new MailException(ex.Message + (m_oMailMessage.To.Count > 0 ? " To [0]: " + m_oMailMessage.To[0].Address + "<" + m_oMailMessage.To[0].DisplayName + ">" : ""));
             }
 
         }
