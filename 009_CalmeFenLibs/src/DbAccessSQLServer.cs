@@ -184,7 +184,7 @@ namespace CalmeFen.Libs
         public void ExecuteMiltSentenceSQL(string sql, string connectionString, IContext context, int timeout, List<DbParameter> parameters = null)
         {
             foreach (var batch in SplitByGoBatches(sql))
-                ExecuteSQL(batch, parameters, connectionString, context, timeout);
+                ExecuteSQL(batch, parameters?.Select(p => (DbParameter)((ICloneable)p).Clone()).ToList(), connectionString, context, timeout);
         }
         public void ExecuteMiltSentenceSQL(string sql, string connectionString, IContext context)
         {
