@@ -327,7 +327,7 @@ namespace CalmeFen.Libs
 
 			// Inserted as text, not as parameters. These are long values, so they cannot carry
 			// SQL.
-			sql += " LIMIT " + intRegistroHasta.ToString() + " OFFSET " + intRegistoDesde.ToString();
+			sql += " LIMIT " + (intRegistroHasta - intRegistoDesde).ToString() + " OFFSET " + intRegistoDesde.ToString();
 			return sql;
 		}
 
