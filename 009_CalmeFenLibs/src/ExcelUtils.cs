@@ -61,7 +61,7 @@ namespace CalmeFen.Libs
             // This check is outside the else-if chain, so a percentage format replaces any format
             // set above.
             if (dataType == EnumIdTipoDato.porcentaje) {
-                cell.Style.Numberformat.Format = "#.##0,00\\%";
+                cell.Style.Numberformat.Format = "#,##0.00\\%";
             }
         }
         public static void WriteListaDatos(string strFileName, ListaDatos oListaDatos, bool decrypt)
@@ -300,10 +300,9 @@ namespace CalmeFen.Libs
                 {
                     foreach (var field in defaults.Keys)
                     {
-                        // Adds a default column that no definition lists, or one the sheet header
-                        // lacks. A listed field that is already in the table is skipped, so the
-                        // same name is not added twice.
-                        if (columns.Where(c => c.field == field).Count() == 0 || oDataTable.Columns.IndexOf(field) == -1)
+                        // Adds a default column that the sheet header lacks. A field that is
+                        // already in the table is skipped, so the same name is not added twice.
+                        if (oDataTable.Columns.IndexOf(field) == -1)
                         {
                             oDataTable.Columns.Add(new DataColumn(field, defaults[field].GetType()));
                         }
@@ -379,7 +378,7 @@ namespace CalmeFen.Libs
 
                 while (worksheet.Cells[1, columnIndex].Value != null)
                 {
-                    string columnName = Convert.ToString(worksheet.Cells[1, columnIndex].Value).Trim();
+                    string columnName = Convert.ToString(worksheet.Cells[firstDataRow - 1, columnIndex].Value).Trim();
                     string strOriginalColumnName = columnName;
 
                     //evitar que se ingresen nombres de columna repetidos
@@ -617,6 +616,7 @@ namespace CalmeFen.Libs
                 {
                     // If the value is not numeric the conversion throws, and the raw value is
                     // returned instead.
+                    if (cell.Value == null) return null;
                     return DateTime.FromOADate(Convert.ToDouble(cell.Value));
                 }
                 catch
