@@ -350,7 +350,7 @@ namespace CalmeFen.Libs
             {
                 request = new RestSharp.RestRequest();
 
-                request.Method = RestSharp.Method.Put;
+                request.Method = (RestSharp.Method)Enum.Parse(typeof(RestSharp.Method), method, true);
                 
                 request.AddJsonBody(data);
                 
