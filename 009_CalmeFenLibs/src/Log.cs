@@ -171,7 +171,15 @@ namespace CalmeFen.Libs
                 // The loop blocks in Take while the queue is empty and writes entries one at a
                 // time in queue order.
                 while (true) {
-                    WriteLogEntry(logEntries.Take());
+                    LogEntry entry = logEntries.Take();
+                    try {
+                        WriteLogEntry(entry);
+                    } catch (Exception e) {
+                        if (OutputConsole) {
+                            Console.WriteLine(e.Message);
+                            Console.WriteLine(e.StackTrace);
+                        }
+                    }
                 }
             });
         }
