@@ -204,6 +204,10 @@ namespace CalmeFen.Libs
                 // With no recipients, the original exception is rethrown unchanged.
                 throw new MailException(ex.Message + " To [0]: " + this.m_oMailMessage.To[0].Address + "<" + this.m_oMailMessage.To[0].DisplayName + ">");
             }
+            finally
+            {
+                m_oMailMessage.Dispose();
+            }
         }
         public void ValidarEnvio()
         {
