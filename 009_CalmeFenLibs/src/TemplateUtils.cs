@@ -238,6 +238,7 @@ public static class TemplateUtils
 		{
 			// Directories are created before files are copied, so every copy target exists.
 			// Replace rewrites each occurrence of SourcePath in the path.
+			Directory.CreateDirectory(DestinationPath);
 			foreach (string dirPath in Directory.GetDirectories(SourcePath, "*",
 				SearchOption.AllDirectories))
 				Directory.CreateDirectory(dirPath.Replace(SourcePath, DestinationPath));
