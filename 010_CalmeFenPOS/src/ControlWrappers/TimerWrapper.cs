@@ -10,6 +10,7 @@ namespace CalmeFen.POS.ControlWrappers
     public class TimerWrapper : ITimer
     {
         private DispatcherTimer control;
+        private EventHandler handler;
 
 	    public TimerWrapper(DispatcherTimer control)
 	    {
@@ -18,9 +19,11 @@ namespace CalmeFen.POS.ControlWrappers
 
         public void Start(int segundos, Action<object,EventArgs> accion)
         {
-            // Each Start adds another handler; starting twice without a new timer makes the action
-            // fire twice per tick.
-            control.Tick += new EventHandler(accion);
+            // Each Start replaces the previous handler, so the action fires once per tick.
+            if (handler != null)
+                control.Tick -= handler;
+            handler = new EventHandler(accion);
+            control.Tick += handler;
             // Interval is whole seconds; for example 5 gives a five-second tick.
             control.Interval = new TimeSpan(0, 0, segundos);
             control.Start();
