@@ -145,7 +145,7 @@ namespace CalmeFen.POS
 
                     // provLista is only assigned when the selected country id is non-zero. A saved
                     // country id of 0 leaves it unassigned here.
-                    ClieProvincia.SelectedValue = provLista.Cast<ProvinciaModel>().Where(t => t.id == Convert.ToInt64(CalmeFen.Libs.YUtils.IsNull(datosDeEnvio.PROV_ID_PROV, 0))).FirstOrDefault();
+                    ClieProvincia.SelectedValue = provLista?.Cast<ProvinciaModel>().Where(t => t.id == Convert.ToInt64(CalmeFen.Libs.YUtils.IsNull(datosDeEnvio.PROV_ID_PROV, 0))).FirstOrDefault();
 
                 }
             }
