@@ -44,6 +44,7 @@ public partial class CierreDeCajaWindow : BasePOSWindow, ICierreDeCajaView, IPro
 
         txtFechaHora.SelectedTime = DateTime.Now.TimeOfDay;
 
+        context = General.GetContext();
         tarje = RepConceptoCobroElectronico.GetActivesForSucursal(General.GetSucursalId(), context);
 
         tipoTarjeta = new ObservableCollection<ConceptoCobroElectronico>(tarje.Cast<ConceptoCobroElectronico>());
@@ -223,6 +224,7 @@ public partial class CierreDeCajaWindow : BasePOSWindow, ICierreDeCajaView, IPro
         }
         else
             ((ObservableCollection<CobElectrCierreDeCaja>)grdCobrosElectronicos.ItemsSource).Remove((CobElectrCierreDeCaja)grdCobrosElectronicos.SelectedItem);
+        SumoTotalElectronico();
     }
 
     private void butCreoCobro(object sender, RoutedEventArgs e)
@@ -235,7 +237,7 @@ public partial class CierreDeCajaWindow : BasePOSWindow, ICierreDeCajaView, IPro
         // Only amounts above zero are added. Zero or an empty box is ignored without a message.
         if (Importe.Value.HasValue)
         {
-            if (Importe.Value.Value > 0)
+            if (Importe.Value.Value > 0 && ddlTarjetas.SelectedItem != null)
             {
                 CobElectrCierreDeCaja tarjeta = new CobElectrCierreDeCaja();
                 tarjeta.ELEC_NOMBRE = ((ConceptoCobroElectronico)ddlTarjetas.SelectedItem).CDCE_NOMBRE;
