@@ -180,8 +180,12 @@ namespace CalmeFen.POS.Windows
                 } 
             }
             this.UpdateSelected();
-            // This uses selected without checking it, so it assumes a product has been selected at
+            // The lines below use selected, so nothing is shown until a product has been selected at
             // some point before this click.
+            if (this.selected == null)
+            {
+                return;
+            }
             PosLogEntry.WriteToLog(String.Format("[productGrid_MouseLeftButtonUp] materialId={0}, materialName={1}", selected.id, selected.MATE_NOMBRE), 0, General.GetContext());
             this.grdStockEnSucursal.ItemsSource = selected.StockEnSucursal;
             this.grdStockExterno.ItemsSource = selected.StockExterno;
@@ -194,6 +198,10 @@ namespace CalmeFen.POS.Windows
         private void SelectItem(bool close, bool devolucion)
         {
             this.UpdateSelected();
+            if (this.selected == null)
+            {
+                return;
+            }
             if (devolucion)
             {
                 this.Presenter.Parent.AddDevolucion(this.selected);
@@ -261,7 +269,8 @@ namespace CalmeFen.POS.Windows
             this.grdStockEnSucursal.ItemsSource = RepStock.GetDetailedStockInSucursal(General.GetSucursalId(), materialId, General.GetContext());
 
             // The first location in the branch is the default. If the branch has no stock rows,
-            // ubiId keeps whatever value it had before.
+            // no stock location is set.
+            this.ubiId = null;
             if (this.grdStockEnSucursal.Items.TotalItemCount > 0)
             {
                 this.grdStockEnSucursal.SelectedItem = this.grdStockEnSucursal.Items[0];
