@@ -161,9 +161,14 @@ namespace CalmeFen.POS.Avalonia.ViewModels
             }
             else
             {
-                // Only the name is set, so TIPO stays as before and a blank row remains free for
-                // AddProduct and excluded from GetDetalleParaOrden.
+                // TIPO stays as before, so a blank row remains free for AddProduct and excluded
+                // from GetDetalleParaOrden; its quantity is cleared so it is not carried over.
                 det.MATE_NOMBRE = "Artículo no encontrado";
+                if (string.IsNullOrEmpty(det.TIPO))
+                {
+                    det.Cantidad = null;
+                    det.NotifyPropertyChanged(nameof(OrdenVentaDetalle.Cantidad));
+                }
             }
         }
 
