@@ -1120,7 +1120,8 @@ public partial class SellViewModel : ViewModelBase
                     // is printed and no stock or cash movement is made.
                     if (!responseNc.Ok)
                     {
-                        WarningRaised?.Invoke(responseNc.ErrorMessage + " - " + responseNc.ErrorCode);
+                        var mensajeNc = responseNc.ErrorMessage + " - " + responseNc.ErrorCode;
+                        Dispatcher.UIThread.Post(() => WarningRaised?.Invoke(mensajeNc));
                         return false;
                     }
                     HelperNumeracion.SaveInvoiceNumber(Orden, responseNc.Number, tipoFacturaId, "NC", false, clientConfiguration, context);
@@ -1155,7 +1156,8 @@ public partial class SellViewModel : ViewModelBase
                     var response = HelperTicketPrinting.PrintViaExternalDriver(clientConfiguration.Driver1, ticket, progress, clientConfiguration.Driver1Path, AppFolder(), context);
                     if (!response.Ok)
                     {
-                        WarningRaised?.Invoke(response.ErrorMessage + " - " + response.ErrorCode);
+                        var mensaje = response.ErrorMessage + " - " + response.ErrorCode;
+                        Dispatcher.UIThread.Post(() => WarningRaised?.Invoke(mensaje));
                         return false;
                     }
                     numeroImpreso = response.Number;
