@@ -168,12 +168,19 @@ public partial class CustomerContent : UserControl, IDialogContent
                 // existente buscandolo en CalmeFen.
                 if (ClienteApiService.IsDuplicateCustomerError(exception.Message))
                 {
-                    var existente = ClienteApiService.FindClientePOS(model, clientConfigurationCapturada, contextCapturado);
-                    if (existente != null)
+                    try
                     {
-                        ClienteApiService.SaveLocalCustomer(existente, contextCapturado);
-                        Dispatcher.UIThread.Post(() => RequestClose?.Invoke(existente));
-                        return;
+                        var existente = ClienteApiService.FindClientePOS(model, clientConfigurationCapturada, contextCapturado);
+                        if (existente != null)
+                        {
+                            ClienteApiService.SaveLocalCustomer(existente, contextCapturado);
+                            Dispatcher.UIThread.Post(() => RequestClose?.Invoke(existente));
+                            return;
+                        }
+                    }
+                    catch (Exception)
+                    {
+                        // Si la busqueda tambien falla, se informa el mensaje de abajo.
                     }
 
                     Dispatcher.UIThread.Post(() =>
