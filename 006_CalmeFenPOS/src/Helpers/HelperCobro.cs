@@ -254,10 +254,9 @@ namespace CalmeFen.POS.Helpers
             {
                 if (cuotas > 0 && cuotas <= 50)
                 {
-                    // Unlike GetPorcentajeRecargoDescuentoTarjeta, there is no null-conditional
-                    // here, so the range check above is what keeps GetProperty pointed at an
-                    // existing DETA_n.
-                    decimal? porcentaje = (decimal?)typeof(DescuentosYRecargosTarjeta).GetProperty("DETA_" + cuotas.ToString()).GetValue(drt, null);
+                    // A count with no DETA_n property gives no percentage, as in
+                    // GetPorcentajeRecargoDescuentoTarjeta.
+                    decimal? porcentaje = (decimal?)typeof(DescuentosYRecargosTarjeta).GetProperty("DETA_" + cuotas.ToString())?.GetValue(drt, null);
 
                     if (porcentaje != null)
                     {
