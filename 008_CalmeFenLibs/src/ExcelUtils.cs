@@ -358,6 +358,7 @@ namespace CalmeFen.Libs
                 try
                 {
                     // For example 45000 converts to 14/03/2023.
+                    if (ce.Value == null) return null;
                     return System.DateTime.FromOADate(Convert.ToDouble(ce.Value));
                 }
                 catch
