@@ -155,6 +155,10 @@ namespace CalmeFen.Libs
                 // here depends on the imported MailException type.
                 throw new MailException(ex.Message + (m_oMailMessage.To.Count > 0 ? " To [0]: " + m_oMailMessage.To[0].Address + "<" + m_oMailMessage.To[0].DisplayName + ">" : ""));
             }
+            finally
+            {
+                m_oMailMessage.Dispose();
+            }
 
         }
 
