@@ -112,6 +112,9 @@ public class SellTests : PosTest
         Assert.Equal(1, saved.ORDV_NRO_FACTURA);
         Assert.False(saved.draft);
         Assert.Equal(2, saved.Detalle.Count);
+        // The customer's locality and province go with the order.
+        Assert.Equal("CABA", saved.ORDV_LOCALIDAD);
+        Assert.Equal(1, saved.PROV_ID_PROV);
         Assert.Equal("Comprobante 1 emitido.", vm.StatusMessage);
         Assert.Contains("Yerba mate 1 kg", Printed());
         Assert.NotSame(orden, vm.Orden);
@@ -179,6 +182,13 @@ public class SellTests : PosTest
         Assert.Equal(15m, vm.PercepcionesDevolucion);
         Assert.Equal(1225m, vm.Orden.Cobros.Single().Subtotal);
         Assert.Equal(4900m - 1225m, vm.PendienteDePago);
+
+        // A return whose quantity is set to 0 leaves its payment with no amount.
+        var devolucion = vm.Devoluciones.Rows.Single();
+        devolucion.Cantidad = 0m;
+        vm.Devoluciones.OnQuantityChanged(devolucion);
+        Assert.Equal(0m, vm.Orden.Cobros.Single().Subtotal);
+        Assert.Equal(vm.TotalAPagar, vm.PendienteDePago);
     }
 
     [Fact]
@@ -273,6 +283,14 @@ public class SellTests : PosTest
         Assert.Equal("Galletitas de agua 300 g", vm.Detail.Rows[0].MATE_NOMBRE);
         Assert.Equal(2.5m, vm.Detail.Rows[0].Cantidad);
         Assert.Equal(2.5m * 1210m, vm.TotalAPagar);
+
+        // A code that fits the mask but finds no article leaves its row free, and the article
+        // added next into that row gets quantity 1, not the scanned one.
+        var libre = vm.Detail.Rows[1];
+        vm.Detail.OnSkuEntered(libre, "779999999999901500");
+        Add("Yerba");
+        Assert.Equal("Yerba mate 1 kg", libre.MATE_NOMBRE);
+        Assert.Equal(1m, libre.Cantidad);
     }
 
     [Fact]
