@@ -28,8 +28,8 @@ namespace DriversPOSCommon
                     // computing the check digit.
                     if (this.NumeroSinGuiones.Length == 11)
                     {
-                        int num = this.EncontrarVerificador(this.NumeroSinGuiones);
-                        this.esValido = this.NumeroSinGuiones[10].ToString() == num.ToString();
+                        int verificador = this.EncontrarVerificador(this.NumeroSinGuiones);
+                        this.esValido = this.NumeroSinGuiones[10].ToString() == verificador.ToString();
                     }
                 }
                 return this.esValido.Value;
@@ -64,27 +64,27 @@ namespace DriversPOSCommon
         /// </summary>
         private int EncontrarVerificador(string CUIT)
         {
-            int num1 = 0;
-            int num2 = 0;
-            int num3 = 0;
-            int num4 = 5;
+            int suma = 0;
+            int digito = 0;
+            int peso = 0;
+            int pesoMasIndice = 5;
             for (int index = 0; index < 10; ++index)
             {
                 if (index == 4)
-                    num4 = 11;
+                    pesoMasIndice = 11;
                 // Subtracting 48 turns the ASCII digit into its numeric value. The caller must
                 // pass at least ten digits.
-                num2 = (int)CUIT[index];
-                num2 = num2 - 48;
-                num3 = num4 - index;
-                num2 = num2 * num3;
-                num1 += num2;
+                digito = (int)CUIT[index];
+                digito = digito - 48;
+                peso = pesoMasIndice - index;
+                digito = digito * peso;
+                suma += digito;
             }
-            int num5 = num1 - 11 * (num1 / 11);
-            int num6 = 11 - num5;
-            if (num6 == 11)
+            int resto = suma - 11 * (suma / 11);
+            int verificador = 11 - resto;
+            if (verificador == 11)
                 return 0;
-            return num6;
+            return verificador;
         }
     }
 }
