@@ -76,8 +76,8 @@ namespace CalmeFen.POS.Helpers
 
             // The first location for the branch becomes the stock location; with none,
             // CEDI_ID_CEDI is null.
-            UbicacionStock uebicacionDefault = ubicacionesPorSucursal.FirstOrDefault();
-            d.CEDI_ID_CEDI = uebicacionDefault?.id;
+            UbicacionStock ubicacionDefault = ubicacionesPorSucursal.FirstOrDefault();
+            d.CEDI_ID_CEDI = ubicacionDefault?.id;
 
             d.ISREADONLY = HelperOrden.CalcularEsReadOnly(d.MATE_ES_GENERICO);
             

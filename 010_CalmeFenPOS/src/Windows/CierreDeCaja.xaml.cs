@@ -39,8 +39,8 @@ public partial class CierreDeCajaWindow : BasePOSWindow, ICierreDeCajaView, IPro
 
         // The cash grid starts with the default denominations, so the cashier only types
         // quantities.
-        ObservableCollection<EfectivoCierreDeCaja> deefolt = new ObservableCollection<EfectivoCierreDeCaja>(CierreDeCajaService.DenominacionesDefault());
-        grdBilletes.ItemsSource = deefolt;
+        ObservableCollection<EfectivoCierreDeCaja> denominaciones = new ObservableCollection<EfectivoCierreDeCaja>(CierreDeCajaService.DenominacionesDefault());
+        grdBilletes.ItemsSource = denominaciones;
 
         txtFechaHora.SelectedTime = DateTime.Now.TimeOfDay;
 
