@@ -20,9 +20,10 @@ public partial class App : global::Avalonia.Application
     public override void Initialize()
     {
         AvaloniaXamlLoader.Load(this);
-        // ce.Build replaces the Resources of the styles it fills, so it gets its own collection.
+        // ControlThemes.Build replaces the Resources of the styles it fills, so it gets its own
+        // collection.
         var styles = new Styles();
-        CompiledAvaloniaXaml.ce.Build(null, styles);
+        CompiledAvaloniaXaml.ControlThemes.Build(null, styles);
         Styles.Add(styles);
         Resources.MergedDictionaries.Add(CompiledAvaloniaXaml.LayoutResourceLoader.CreateResources(null));
         RequestedThemeVariant = ThemePreferenceService.TryLoad() ?? ThemeVariant.Default;

@@ -13,7 +13,7 @@ using Shapes = Avalonia.Controls.Shapes;
 
 namespace CompiledAvaloniaXaml
 {
-    public partial class ce
+    public partial class ControlThemes
     {
         /// <summary>
         /// Fills the given style collection with this app's shared look. Resources are assigned
@@ -28,24 +28,24 @@ namespace CompiledAvaloniaXaml
             ((IThemeVariantProvider)dark).Key = ThemeVariant.Dark;
             // AddDeferred stores a factory, and the brush is only built when something first looks
             // the key up. Grids that never select a row never create these brushes.
-            dark.AddDeferred("DataGridRowSelectedBackgroundBrush", XamlClosure_2.Build_1);
-            dark.AddDeferred("DataGridRowSelectedHoveredBackgroundBrush", XamlClosure_2.Build_2);
-            dark.AddDeferred("DataGridRowSelectedUnfocusedBackgroundBrush", XamlClosure_2.Build_3);
-            dark.AddDeferred("DataGridRowSelectedHoveredUnfocusedBackgroundBrush", XamlClosure_2.Build_4);
-            dark.AddDeferred("DataGridCellFocusVisualPrimaryBrush", XamlClosure_2.Build_5);
-            dark.AddDeferred("DataGridCellFocusVisualSecondaryBrush", XamlClosure_2.Build_6);
+            dark.AddDeferred("DataGridRowSelectedBackgroundBrush", DataGridSelectionBrushes.DarkSelected);
+            dark.AddDeferred("DataGridRowSelectedHoveredBackgroundBrush", DataGridSelectionBrushes.DarkSelectedHovered);
+            dark.AddDeferred("DataGridRowSelectedUnfocusedBackgroundBrush", DataGridSelectionBrushes.DarkSelectedUnfocused);
+            dark.AddDeferred("DataGridRowSelectedHoveredUnfocusedBackgroundBrush", DataGridSelectionBrushes.DarkSelectedHoveredUnfocused);
+            dark.AddDeferred("DataGridCellFocusVisualPrimaryBrush", DataGridSelectionBrushes.DarkFocusPrimary);
+            dark.AddDeferred("DataGridCellFocusVisualSecondaryBrush", DataGridSelectionBrushes.DarkFocusSecondary);
             // The dark and light dictionaries must keep the same six keys. A key present in only
             // one variant means that brush does not change when the theme switches.
             resources.ThemeDictionaries.Add(ThemeVariant.Dark, dark);
 
             var light = new ResourceDictionary();
             ((IThemeVariantProvider)light).Key = ThemeVariant.Light;
-            light.AddDeferred("DataGridRowSelectedBackgroundBrush", XamlClosure_2.Build_7);
-            light.AddDeferred("DataGridRowSelectedHoveredBackgroundBrush", XamlClosure_2.Build_8);
-            light.AddDeferred("DataGridRowSelectedUnfocusedBackgroundBrush", XamlClosure_2.Build_9);
-            light.AddDeferred("DataGridRowSelectedHoveredUnfocusedBackgroundBrush", XamlClosure_2.Build_10);
-            light.AddDeferred("DataGridCellFocusVisualPrimaryBrush", XamlClosure_2.Build_11);
-            light.AddDeferred("DataGridCellFocusVisualSecondaryBrush", XamlClosure_2.Build_12);
+            light.AddDeferred("DataGridRowSelectedBackgroundBrush", DataGridSelectionBrushes.LightSelected);
+            light.AddDeferred("DataGridRowSelectedHoveredBackgroundBrush", DataGridSelectionBrushes.LightSelectedHovered);
+            light.AddDeferred("DataGridRowSelectedUnfocusedBackgroundBrush", DataGridSelectionBrushes.LightSelectedUnfocused);
+            light.AddDeferred("DataGridRowSelectedHoveredUnfocusedBackgroundBrush", DataGridSelectionBrushes.LightSelectedHoveredUnfocused);
+            light.AddDeferred("DataGridCellFocusVisualPrimaryBrush", DataGridSelectionBrushes.LightFocusPrimary);
+            light.AddDeferred("DataGridCellFocusVisualSecondaryBrush", DataGridSelectionBrushes.LightFocusSecondary);
             resources.ThemeDictionaries.Add(ThemeVariant.Light, light);
 
             // These opacities are not theme-dependent, so they sit in the shared dictionary. At
