@@ -94,6 +94,7 @@ Public Class Form1
         Try
             printer.EmitirNC(ticket)
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
     Private Sub butEmitirNCA_Click(sender As Object, e As EventArgs) Handles butEmitirNCA.Click
