@@ -404,9 +404,10 @@ Public Class HAS2GPrinter
         Catch ex As Exception
             Throw New Exception("Error al ejecutar (" & startInfo.FileName & " " & startInfo.Arguments & ")", ex)
         End Try
+        ' Read before waiting, so a long output cannot fill the pipe and block the tool.
+        Dim output As String = p.StandardOutput.ReadToEnd
         p.WaitForExit()
 
-        Dim output As String = p.StandardOutput.ReadToEnd
         ' The run counts as failed when the output contains "error" in any letter case.
         If output.ToLower.Contains("error") Then
             Throw New Exception(output)

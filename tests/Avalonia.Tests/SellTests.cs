@@ -347,3 +347,27 @@ public class SendToCajaTests : PosTest
         Assert.Same(rechazada, vm.Orden);
     }
 }
+
+public class NoStockValidationTests : PosTest
+{
+    protected override void Configure(ClientConfiguration configuration)
+    {
+        configuration.NoValidaStock = true;
+    }
+
+    [Fact]
+    public async Task ReturnLeavesTheStockAsTheSaleDoes()
+    {
+        Sell("Yerba");
+        vm.AgregarADevolucion = true;
+        Sell("Galletitas");
+        long[] articulos = { vm.Orden.Detalle.Single().MATE_ID_MATE.Value, vm.Orden.Devoluciones.Single().MATE_ID_MATE.Value };
+        var antes = articulos.Select(a => RepStock.GetStockInSucursalByMateId(login.SucursalId, a, login.Context)).ToList();
+        PayCash();
+
+        await vm.FacturarSafeAsync();
+
+        Assert.Equal("Comprobante 1 emitido.", vm.StatusMessage);
+        Assert.Equal(antes, articulos.Select(a => RepStock.GetStockInSucursalByMateId(login.SucursalId, a, login.Context)));
+    }
+}

@@ -164,8 +164,10 @@ namespace Core.Tests
             var orden = HelperOrden.CreateNewOV(f.Context, Sucursal);
             orden.Detalle.Add(Linea("779002", 5));
             Assert.True(HelperStock.ValidateStock(orden, Sucursal, f.Context));
-            HelperStock.DiscountStock(Linea("779002", 2), f.Context);
-            Assert.Equal(3m, RepStock.GetStockInSucursalByMateId(Sucursal, orden.Detalle.First().MATE_ID_MATE.Value, f.Context));
+            HelperStock.DiscountStock(Linea("779002", 2.5m), f.Context);
+            Assert.Equal(2.5m, RepStock.GetStockInSucursalByMateId(Sucursal, orden.Detalle.First().MATE_ID_MATE.Value, f.Context));
+            // The article search shows the fractional stock as it is.
+            Assert.Equal(2.5m, RepStock.SearchArticlesWithStock(Sucursal, "Mate", false, 10, f.Context).Single().Stock);
             Assert.False(HelperStock.ValidateStock(orden, Sucursal, f.Context));
         }
     }

@@ -150,12 +150,17 @@ namespace Sync.Tests
         public void ReceiptIsRecoveredFromTheCentralByNumber()
         {
             var orden = new OrdenVenta { ORDV_NRO_FACTURA = 4321, ORDV_FECHA = DateTime.Today };
+            orden.AddCobro(new Cobro { CDCE_ID_CDCE = 1, BANC_ID_BANC = 1, COBR_CUOTAS = 3, COBR_TARJETA = 300 });
             var body = new Dictionary<string, string> { ["schemaId"] = "1", ["entityName"] = "ORDEN_DE_VENTA", ["jsonNewFiles"] = "{}", ["jsonRemovedFiles"] = "[]", ["json"] = JSonUtils.SerializeObject(orden) };
             ServerConnectionManager.CallAuthenticatedRPC("/api/InstancesAPI/SaveInstancePOST2", body, "POST", f.Conf, f.Context);
 
+            // The branch also has a cash rule, and the card payment keeps its own surcharge text.
+            SincronizeManager.Sincronize(null, f.Conf, f.Context);
+            DatabaseAccess.ExecuteSQL("INSERT OR REPLACE INTO ENT_DESCUENTOS_Y_RECARGO (DYRE_ID, DYRE_PORCENTAJE, SUCU_ID_SUCU) VALUES (1, -5, 1)", null, DatabaseManager.Instance.ConnectionString, f.Context);
             var encontrado = RecuperacionDeComprobanteService.BuscarPorNroComprobante(4321, f.Context, f.Conf).Single();
             var recuperada = RecuperacionDeComprobanteService.TraerAOrdenesAbiertas(encontrado.RemoteId, f.Context, f.Conf);
             Assert.Equal(orden.ORDV_GUID, recuperada.ORDV_GUID);
+            Assert.Equal("Recargo de 10%", recuperada.Cobros.Single().RECARGO_DESCUENTO);
             Assert.Contains(new RepOrden(f.Context, f.Conf).GetOpenOrders(f.Context), o => o.ORDV_GUID == orden.ORDV_GUID);
         }
     }

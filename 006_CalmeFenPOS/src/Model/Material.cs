@@ -52,7 +52,7 @@ namespace CalmeFen.POS.Model
         /// <summary>
         /// Stock members carry no JsonProperty, so they bind only by their own names.
         /// </summary>
-        public long? Stock { get; set; }
+        public decimal? Stock { get; set; }
 
         public IEnumerable<Stock> Stocks { get; set; }
 

@@ -380,7 +380,7 @@ namespace CalmeFen.POS.Repository
                 var materiale = RepMaterial.GetFromDR(drMaterial, context);
                 // The column checks keep the mapping from throwing if the paginated query returns
                 // a table without these columns.
-                materiale.Stock = YUtils.UnboxFromDbInt64(dtUbica.Columns.Contains("STOCK") ? drMaterial["STOCK"] : null);
+                materiale.Stock = YUtils.UnboxFromDbDecimal(dtUbica.Columns.Contains("STOCK") ? drMaterial["STOCK"] : null);
                 materiale.MATE_AGRUPACION = dtUbica.Columns.Contains("MATE_AGRUPACION") ?
                     YUtils.UnboxFromDbString(drMaterial["MATE_AGRUPACION"]) : null;
                 materiales.Add(materiale);

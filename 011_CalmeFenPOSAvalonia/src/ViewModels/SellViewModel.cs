@@ -1185,7 +1185,7 @@ public partial class SellViewModel : ViewModelBase
         }
 
         // The same flag that skips stock validation in PrintAndSaveAsync also skips stock
-        // deduction here. Returned items are still added back to stock regardless.
+        // deduction here, and adding returned items back to stock.
         if (!clientConfiguration.NoValidaStock)
         {
             foreach (var item in Orden.Detalle)
@@ -1194,7 +1194,7 @@ public partial class SellViewModel : ViewModelBase
             }
         }
 
-        if (Orden.Devoluciones != null)
+        if (Orden.Devoluciones != null && !clientConfiguration.NoValidaStock)
         {
             foreach (var devolucion in Orden.Devoluciones)
             {

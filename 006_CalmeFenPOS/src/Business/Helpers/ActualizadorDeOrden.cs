@@ -75,7 +75,7 @@ namespace CalmeFen.POS.Business.Helpers
         }
         /// <summary>
         /// Order matters: the card step reads CDCE_ID_CDCE and BANC_ID_BANC, and the cash step runs
-        /// last, so when a cash rule exists its text replaces any card text.
+        /// last, for payments without an electronic concept.
         /// </summary>
         private void RecalculateAttributesCobro(Cobro cobro)
         {
@@ -146,9 +146,9 @@ namespace CalmeFen.POS.Business.Helpers
             // Flips a negative percentage to positive for the text, e.g. -5 becomes "Descuento de
             // 5 %".
             decimal p = -1;
-            // Runs for every payment, card ones included, and uses the branch's cash rule.
+            // Uses the branch's cash rule, for payments without an electronic concept only.
             var dyre = SingletonPOS<Repository.Repository>.Instance.DescuentosYRecargosEfectivo.GetFromSucursal(this.sucursalId);
-            if (dyre != null)
+            if (dyre != null && cobro.CDCE_ID_CDCE == null)
             {
                 if (dyre.DYRE_PORCENTAJE > 0)
                 {
