@@ -560,10 +560,9 @@ namespace CalmeFen.POS.Windows
             {
                 foreach (var item in orden.Detalle)
                     HelperStock.DiscountStock(item, Context);
-            }
-            if (!cfg.NoValidaStock)
                 foreach (var devolucion in orden.Devoluciones)
                     HelperDevolucion.AddStock(devolucion, Context);
+            }
 
             CajaOperationsService.RegistroUnMovimientoCaja(Context, orden);
             orden.draft = false;
